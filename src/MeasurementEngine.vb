@@ -512,6 +512,21 @@ Public Class MeasurementEngine
         End Try
     End Sub
     ''' <summary>
+    ''' Creates the TLS engine at its default laser address unless it exists and starts its
+    ''' thread. The TLS initialization is marked in progress first, so eInit_WaitTLS waits until
+    ''' the engine reports it complete or aborted.
+    ''' </summary>
+    Private Sub Init_TLSEngine()
+        If IsNothing(oTLSEngine) Then oTLSEngine = New instTLSEngine(m_EnableHardware)
+        m_TLS_InitializationInProgress = True
+        oTLSEngine.Enabled = True
+        TLSThread = New Thread(AddressOf oTLSEngine.Engine)
+        TLSThread.Name = "TLS Engine"
+        TLSThread.IsBackground = True
+        oTLSEngine.SetThread = TLSThread
+        TLSThread.Start()
+    End Sub
+    ''' <summary>
     ''' Returns the estimate for a swept acquisition from the span, IF bandwidth and point
     ''' count. The rate doubles for 1601 points. Any other bandwidth or point count leaves the
     ''' rate at 0, so the count becomes infinite (or NaN for a zero span) and falls to the last
@@ -1187,7 +1202,7 @@ Public Class MeasurementEngine
                 Case enumAcquisitionMode.eDriftMonitor
                     Dim oDriftMonitor As New tstDriftMonitor(orefMeasurement, orefNormalization, oPNA, oTLSEngine.ar816x(0), False)
                     With oDriftMonitor
-                        .Port = orefMeasurement.Settings.PortMode
+                        .Port = CType(orefMeasurement.Settings.PortMode, tstObject.enumTestPort)
                         .Repeat = True
                         .TestType = enumTestType.eDriftMonitor
                         colTest.Add(oDriftMonitor, "tstDriftMonitor", Nothing, Nothing)
@@ -1199,7 +1214,7 @@ Public Class MeasurementEngine
                 Case enumAcquisitionMode.eQuickModBias
                     Dim oQuickMod As New tstQuickModBias(orefMeasurement, orefNormalization, oPNA, oTLSEngine.ar816x(0), False)
                     With oQuickMod
-                        .Port = orefMeasurement.Settings.PortMode
+                        .Port = CType(orefMeasurement.Settings.PortMode, tstObject.enumTestPort)
                         .Repeat = False
                         .TestType = enumTestType.eQuickModBias
                         colTest.Add(oQuickMod, "tstQuickModBias", Nothing, Nothing)
@@ -1209,7 +1224,7 @@ Public Class MeasurementEngine
                 Case enumAcquisitionMode.eMeasureLength
                     Dim oMeasureLength As New tstMeasureLength(orefMeasurement, orefNormalization, oPNA, oTLSEngine.ar816x(0), False)
                     With oMeasureLength
-                        .Port = orefMeasurement.Settings.PortMode
+                        .Port = CType(orefMeasurement.Settings.PortMode, tstObject.enumTestPort)
                         .Repeat = False
                         .TestType = enumTestType.eMeasureLength
                         colTest.Add(oMeasureLength, "tstMeasureLength", Nothing, Nothing)
@@ -1232,7 +1247,7 @@ Public Class MeasurementEngine
                         If orefNormalization.ModBiasVoltage.Enabled Then
                             Dim oQuickMod As New tstQuickModBias(orefMeasurement, orefNormalization, oPNA, oTLSEngine.ar816x(0), False)
                             With oQuickMod
-                                .Port = orefMeasurement.Settings.PortMode
+                                .Port = CType(orefMeasurement.Settings.PortMode, tstObject.enumTestPort)
                                 .Repeat = False
                                 .TestType = enumTestType.eQuickModBias
                                 colTest.Add(oQuickMod, "tstQuickModBias", Nothing, Nothing)
@@ -1249,7 +1264,7 @@ Public Class MeasurementEngine
 
                         Dim oPDA As New tstPDA(orefMeasurement, orefNormalization, oPNA, oTLSEngine.ar816x(0), False)
                         With oPDA
-                            .Port = orefMeasurement.Settings.PortMode
+                            .Port = CType(orefMeasurement.Settings.PortMode, tstObject.enumTestPort)
                             .Repeat = False
                             .TestType = enumTestType.ePDACalibration
                             colTest.Add(oPDA, "tstPDA", Nothing, Nothing)
@@ -1266,7 +1281,7 @@ Public Class MeasurementEngine
                     If orefNormalization.MeasSettingsCopy.Length.LengthMode = ODALength.eLengthMode.eAutomatic Then
                         Dim oMeasureLength As New tstMeasureLength(orefMeasurement, orefNormalization, oPNA, oTLSEngine.ar816x(0), False)
                         With oMeasureLength
-                            .Port = orefMeasurement.Settings.PortMode
+                            .Port = CType(orefMeasurement.Settings.PortMode, tstObject.enumTestPort)
                             .Repeat = False
                             .TestType = enumTestType.eMeasureLength
                             colTest.Add(oMeasureLength, "tstMeasureLength", Nothing, Nothing)
@@ -1287,7 +1302,7 @@ Public Class MeasurementEngine
                     If orefMeasurement.Settings.Length.LengthMode = ODALength.eLengthMode.eAutomatic And orefMeasurement.Settings.Length.LengthBeforeEveryGDMeas = bAutoRFEnabled Then
                         Dim oMeasureLength As New tstMeasureLength(orefMeasurement, orefNormalization, oPNA, oTLSEngine.ar816x(0), False)
                         With oMeasureLength
-                            .Port = orefMeasurement.Settings.PortMode
+                            .Port = CType(orefMeasurement.Settings.PortMode, tstObject.enumTestPort)
                             .Repeat = False
                             .TestType = enumTestType.eMeasureLength
                             colTest.Add(oMeasureLength, "tstMeasureLength", Nothing, Nothing)
@@ -1326,7 +1341,7 @@ Public Class MeasurementEngine
 
                 Dim otstGD_CD_Stepped As New tstGD_CD_Stepped(orefMeasurement, orefNormalization, oPNA, oTLSEngine.ar816x(0), oTS, oMWM, False)
                 With otstGD_CD_Stepped
-                    .Port = orefMeasurement.Settings.PortMode
+                    .Port = CType(orefMeasurement.Settings.PortMode, tstObject.enumTestPort)
                     .Repeat = False
                     If orefMeasurement.Settings.DispersionMode = eDispersionMode.ePMD Then
                         .TestType = enumTestType.eCD_PMD
@@ -1343,7 +1358,7 @@ Public Class MeasurementEngine
                 Dim oEnh As New tstGD_CD_SWEPT(orefMeasurement, orefNormalization, oPNA, oTLSEngine.ar816x(0), False)
 
                 With oEnh
-                    .Port = orefMeasurement.Settings.PortMode
+                    .Port = CType(orefMeasurement.Settings.PortMode, tstObject.enumTestPort)
                     .Repeat = False
                     .TestType = enumTestType.eGD_CD
                     colTest.Add(oEnh, "tstGD_CD_SWEPT", Nothing, Nothing)

@@ -52,8 +52,6 @@ Friend Class instAg816x
     '-----------------------------------------------
     'DLL Imports to support wavelength logger auto zero status
     '-----------------------------------------------
-    Private Declare Sub LZP_Clear Lib "LambdaZero" Alias "_clear@0" ()
-    Private Declare Sub LZP_Add Lib "LambdaZero" Alias "_add@20" (ByVal CurrentTime As Double, ByVal lzw As Double, ByRef TimeRemaining As Double)
 
     'micro lambda API function calls
 
@@ -1676,10 +1674,10 @@ Friend Class instAg816x
 
             ReDim bytBinary(lngLenData - 1)
             ' The reply string is taken as one character per received byte. Re-encoding from
-            ' UTF-16 to Encoding.Default turns each character back into one byte. This array
-            ' replaces the one allocated by the ReDim above.
+            ' UTF-16 to Latin-1, a single-byte encoding, turns each character back into the byte
+            ' that was sent. This array replaces the one allocated by the ReDim above.
             bytBinary = System.Text.Encoding.BigEndianUnicode.GetBytes(sResult)
-            bytBinary = System.Text.Encoding.Convert(Encoding.BigEndianUnicode, Encoding.Default, bytBinary)
+            bytBinary = System.Text.Encoding.Convert(Encoding.BigEndianUnicode, Encoding.GetEncoding(28591), bytBinary)
 
             ' Any failure, such as a reply with fewer than iLength points, is swallowed by the
             ' empty Catch. Entries not yet decoded keep what they held, and MLL_GetPoints passes a

@@ -91,6 +91,13 @@ Friend Class instAg880x
 		edBe = 1
 		edBo = 2
 	End Enum
+	Public Enum enumTriggerSignal
+		eTrig_Signal_Source_Auto = NATriggerSignal.naTriggerInternal
+		eTrig_Signal_Source_Hold = NATriggerSignal.NA_TRIGGER_HOLD
+	End Enum
+	Public Enum enumTriggerType
+		eTrigger_Disabled = NATriggerType.naTriggerTypeGlobal
+	End Enum
 
 	''' <summary>
 	''' Error number used when wrapping driver exceptions in ODA_PNAException.
@@ -1501,7 +1508,7 @@ Friend Class instAg880x
 	''' <summary>
 	''' Forwards the event id and the instrument's message text to PNA_Error listeners.
 	''' </summary>
-	Private Sub OnHardwareEvent(ByVal eventID As Object)
+	Private Sub OnHardwareEvent(ByVal eventID As Object) Handles m_oIODriver.OnHardwareEvent
 		Dim id As Integer
 		Dim Msg As String
 
@@ -1514,7 +1521,7 @@ Friend Class instAg880x
 	''' The channel number indexes m_OPC_Channel directly. Trigger-active and sweep-done both
 	''' mark the channel complete, while an abort is only logged.
 	''' </summary>
-	Private Sub OnChannelEvent(ByVal eventID As Object, ByVal channelNumber As Object)
+	Private Sub OnChannelEvent(ByVal eventID As Object, ByVal channelNumber As Object) Handles m_oIODriver.OnChannelEvent
 		Dim id As Integer
 		Dim hr As Integer
 

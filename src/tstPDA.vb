@@ -276,8 +276,8 @@ Friend Class tstPDA
 							m_oTLS.Power = FindTLSMaxPower()
 							m_oTLS.OutputState = True
 
-							m_startAtten = m_oTLS.Attenuation(instAg816x.enumMinMax.eMin)
-							m_stopAtten = m_oTLS.Attenuation(instAg816x.enumMinMax.eMax)
+							m_startAtten = m_oTLS.AttenuationLimit(instAg816x.enumMinMax.eMin)
+							m_stopAtten = m_oTLS.AttenuationLimit(instAg816x.enumMinMax.eMax)
 							m_oTLS.Attenuation() = 0
 							m_oTLS.AttenuationAuto = False
 

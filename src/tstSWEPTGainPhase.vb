@@ -691,7 +691,7 @@ Friend Class tstSWEPTGainPhase
             ' m_TLS_StartWavelength to m_TLS_StopWavelength, the unpadded range, with
             ' dPhasePoints points. It uses the TLS wavelength log and both time spacings.
             Call MLL_Interpolation.MiniLLInterpolate(adWL, adWL.Length, dGain, dPhaseAzimuth, dGain.Length, dWLAxisDeltaT, dAmpAxisDeltaT, _
-                            m_TLS_StartWavelength, m_TLS_StopWavelength, CLng(dPhasePoints), _
+                            m_TLS_StartWavelength, m_TLS_StopWavelength, CInt(dPhasePoints), _
                             dWL, dAmpAxis, dPhaseAxis, 1.0)
 
             'Round to the nearest .001 of a femto-meter
