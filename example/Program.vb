@@ -47,6 +47,9 @@ Module Program
             m_Engine.Abort()
         End If
         m_Done.WaitOne()
+        Do While m_Engine.InitializationInProgress
+            Thread.Sleep(50)
+        Loop
         Print("initialization ended; engine state " & m_Engine.EngineState.ToString() & ", instances " & m_Engine.InstanceCount.ToString())
 
         Select Case sJob

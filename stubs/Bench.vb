@@ -7,7 +7,7 @@ Namespace Stubs
 
     ''' <summary>
     ''' Stand-in: the optical bench behind the instrument stand-ins. It holds the bench's settings
-    ''' (bench.ini beside this assembly, or the file that ELDALOR_BENCH names), the state the
+    ''' (bench.ini in the program's folder, or the file that ELDALOR_BENCH names), the state the
     ''' drivers set (laser wavelength, power and sweep, analyzer DAC voltages, the test set's
     ''' polarization scanner), and the device under test's response, from which every reading is
     ''' computed.
@@ -95,7 +95,7 @@ Namespace Stubs
         Private Function LoadSettings() As Dictionary(Of String, Double)
             Dim sPath As String = Environment.GetEnvironmentVariable("ELDALOR_BENCH")
             If String.IsNullOrEmpty(sPath) Then
-                sPath = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Bench).Assembly.Location), "bench.ini")
+                sPath = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "bench.ini")
             End If
             Dim oSettings As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase)
             For Each sLine As String In IO.File.ReadAllLines(sPath)
