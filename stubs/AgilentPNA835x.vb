@@ -124,7 +124,7 @@ Namespace AgilentPNA835x
 
         Public ReadOnly Property Channels As New IChannels(Me)
         Public ReadOnly Property Measurements As New IMeasurements
-        Public ReadOnly Property ScpiStringParser As New IScpiStringParser(Me)
+        Public ReadOnly Property ScpiStringParser As New IScpiStringParser
         Public Property TriggerType As NATriggerType
         Public Property TriggerSignal As NATriggerSignal
         Public Property Visible As Boolean
@@ -214,20 +214,11 @@ Namespace AgilentPNA835x
     End Class
 
     Public Class IScpiStringParser
-        Private ReadOnly m_Application As Application
-
-        Friend Sub New(ByVal oApplication As Application)
-            m_Application = oApplication
-        End Sub
-
         ''' <summary>
-        ''' Answers the identification and self-test queries; the self-test always passes.
+        ''' Answers the self-test query, which always passes.
         ''' </summary>
         Public Function Parse(ByVal command As String) As String
-            Select Case command.Trim().ToUpperInvariant()
-                Case "*IDN?" : Return m_Application.IDString & ControlChars.Lf
-                Case "*TST?" : Return "+0" & ControlChars.Lf
-            End Select
+            If command.Trim().ToUpperInvariant() = "*TST?" Then Return "+0" & ControlChars.Lf
             Return ""
         End Function
     End Class
