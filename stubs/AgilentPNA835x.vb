@@ -10,11 +10,12 @@ Imports Stubs
 ''' frequency: at each trace point, phase = -360 f tau(lambda) less the measurement's phase offset,
 ''' wrapped to +/-180 degrees, and log magnitude = twice the optical power reaching the receiver
 ''' (electrical dB) plus the modulator's response at DAC1, where lambda is the wavelength the
-''' bench's laser emits at that point's time. While the test set's polarization scanner runs,
-''' delay and loss swing along a trace with the device's DGD and PDL. A sweep holds its trace and
-''' reports completion through OnChannelEvent while channel events are allowed; a channel armed
-''' with Continuous on the external trigger reads the laser's last triggered sweep. The aux I/O
-''' port drives the modulator's DAC and carries the optical test set.
+''' bench's laser emits at that point's time; the points spread evenly over the sweep's duration,
+''' which for 801 and 1601 points is longer than the set sweep time. While the test set's
+''' polarization scanner runs, delay and loss swing along a trace with the device's DGD and PDL.
+''' A sweep holds its trace and reports completion through OnChannelEvent while channel events
+''' are allowed; a channel armed with Continuous on the external trigger reads the laser's last
+''' triggered sweep. The aux I/O port drives the modulator's DAC and carries the optical test set.
 ''' </summary>
 Namespace AgilentPNA835x
 
@@ -306,6 +307,35 @@ Namespace AgilentPNA835x
         End Property
 
         ''' <summary>
+        ''' How long a sweep really takes, in seconds: sweeps of 801 and 1601 points run longer than
+        ''' the set sweep time by a fraction of it that depends on that time (the fitted error that
+        ''' the swept test's time axis corrects for); other point counts take the set time.
+        ''' </summary>
+        Friend ReadOnly Property SweepDuration As Double
+            Get
+                Dim dTime As Double = SweepTime
+                Dim dError As Double = 0
+                If NumberOfPoints = 801 Then
+                    If dTime >= 3.2 Then
+                        dError = -0.1749 * dTime ^ -1.3602
+                    ElseIf dTime >= 0.65 Then
+                        dError = -0.1 / dTime
+                    End If
+                ElseIf NumberOfPoints = 1601 Then
+                    Select Case dTime
+                        Case Is < 1.3 : dError = -0.054 * dTime ^ 2 + 0.1076 * dTime - 0.0558
+                        Case Is < 14.75 : dError = -0.1976 * dTime ^ -0.9958
+                        Case Is <= 51 : dError = -0.4756 * dTime ^ -1.2824
+                        Case Is < 73.75 : dError = -0.0004 * dTime + 0.023
+                        Case Is <= 110 : dError = 0.0002 * dTime - 0.0274
+                        Case Else : dError = -0.4756 * dTime ^ -1.2824
+                    End Select
+                End If
+                Return dTime * (1 - dError)
+            End Get
+        End Property
+
+        ''' <summary>
         ''' The source power in dBm; above the bench's leveled maximum the source reports unleveled.
         ''' </summary>
         Public Property TestPortPower(ByVal port As Integer) As Double
@@ -434,7 +464,7 @@ Namespace AgilentPNA835x
         Private Sub Measure(ByVal dStart As Double)
             Dim oChannel As IChannel = m_Application.Channels.Item(m_Channel)
             Dim iPoints As Integer = oChannel.NumberOfPoints
-            Dim dStep As Double = If(iPoints > 1, oChannel.SweepTime / (iPoints - 1), 0)
+            Dim dStep As Double = If(iPoints > 1, oChannel.SweepDuration / (iPoints - 1), 0)
             Dim adPhase(iPoints - 1), adLogMag(iPoints - 1) As Double
             For k As Integer = 0 To iPoints - 1
                 Dim dTime As Double = dStart + k * dStep

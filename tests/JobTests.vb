@@ -38,7 +38,6 @@ Public Class JobTests
             .XAxisParams.XAxisStop = dStop
             .Resolution.IncrementSteppedMode = dStep
             .Resolution.TracePointsSweptMode = ODAResolution.eTracePointsSweptMode.eSweptPoints801
-            .Sensitivity.IFBandwidth = ODASensitivity.eIFBandwidth.e2kHz
             .Sensitivity.RFPower = 0
             .TriggerModeParams.TriggerType = eTriggerType.eSingle
             .Length.LengthMode = ODALength.eLengthMode.eManual
