@@ -33,6 +33,19 @@ Module Program
     Private m_AbortAfter As Integer = -1
 
     Function Main(ByVal asArgs As String()) As Integer
+        Try
+            Return RunJob(asArgs)
+        Catch ex As ApplicationException
+            Print("refused: " & ex.Message)
+            If m_Engine IsNot Nothing Then
+                m_Engine.Dispose()
+                Print("shut down")
+            End If
+            Return 1
+        End Try
+    End Function
+
+    Private Function RunJob(ByVal asArgs As String()) As Integer
         Dim oArgs As New List(Of String)(asArgs)
         If oArgs.Count = 0 Then
             Console.WriteLine(USAGE)
