@@ -179,7 +179,7 @@ Module Program
             Print(If(oPort Is m_Norm.Results.Port1, "port 1", "port 2") & ": fibre length " & oPort.FiberLengthResults.ToString("0.000") &
                   " m, reference GD at the last point " & oPort.GD.RawData(oPort.GD.RawData.Length - 1).ToString("0.000") & " ps")
             If oPort.PDA.Enabled And oPort.PDA.PDAArray IsNot Nothing Then
-                Console.WriteLine("  PDA at " & oPort.PDA.PDAArray(0).ModulationFrequency.ToString() & " Hz: attenuation dB, gain dB, phase deg, sigma gain dB, sigma phase deg")
+                Console.WriteLine("  PDA at " & oPort.PDA.PDAArray(0).ModulationFrequency.ToString() & " Hz: attenuation above the minimum dB, gain dB, phase deg, sigma gain dB, sigma phase deg")
                 Dim aoElements As ODAPdaDataElement() = oPort.PDA.PDAArray(0).PDAElements
                 For i As Integer = 0 To aoElements.Length - 1 Step 10
                     Console.WriteLine(String.Format("  {0,4} {1,9:0.000} {2,9:0.0000} {3,9:0.00000} {4,9:0.0000}", i,

@@ -203,7 +203,7 @@ Public Class MeasurementEngine
         End Get
         Set(ByVal Value As Boolean)
             Try
-                SyncLock Thread.CurrentThread.Name & Now.ToOADate.ToString
+                SyncLock GetType(MeasurementEngine)
                     If Value Then
                         If m_InitializationInProgress Then
                             RaiseEvent NewStatus(EventLogEntryType.Warning, True, "1600 - Unable to trigger while initialization is in progress.", "", False)
@@ -599,13 +599,13 @@ Public Class MeasurementEngine
 
 #Region "       Public Methods"
     Public Sub FindHeaterSetPoint()
-        SyncLock Thread.CurrentThread.Name & Now.ToOADate.ToString
+        SyncLock GetType(MeasurementEngine)
             oTS.FindNewHeaterSetPoint()
         End SyncLock
     End Sub
     Public Sub ForceLambdaZero()
         Try
-            SyncLock Thread.CurrentThread.Name & Now.ToOADate.ToString
+            SyncLock GetType(MeasurementEngine)
                 oTLSEngine.ForceLambdaZero()
             End SyncLock
 
@@ -873,7 +873,7 @@ Public Class MeasurementEngine
     Public Sub LaserState(ByVal eState As enumOnOff)
         Dim sTurning As String = "turning off"
         Try
-            SyncLock Thread.CurrentThread.Name & Now.ToOADate.ToString
+            SyncLock GetType(MeasurementEngine)
                 Select Case eState
                     Case enumOnOff.eOn
                         sTurning = "turning on"
@@ -965,18 +965,29 @@ Public Class MeasurementEngine
     End Sub
     ''' <summary>
     ''' The engine is set to idle and its thread suspended while the drivers are torn down, then
-    ''' resumed and sent to eInit. m_Preset then keeps the engine in the initialization sequence
-    ''' until it completes. On an error the thread is still resumed.
+    ''' resumed and sent to eInit. A thread that an abort during initialization ended is started
+    ''' again instead. m_Preset then keeps the engine in the initialization sequence until it
+    ''' completes. On an error the thread is still resumed.
     ''' </summary>
     Public Sub Preset()
         Try
-            SyncLock Thread.CurrentThread.Name & Now.ToOADate.ToString
+            SyncLock GetType(MeasurementEngine)
                 m_Preset = True
                 m_InitializationInProgress = True
                 NextState = enumMeasurementState.eIdle
-                MeasThread.Suspend()
-                CleanUpDrivers()
-                MeasThread.Resume()
+                EnableThread = True
+                If MeasThread.IsAlive Then
+                    MeasThread.Suspend()
+                    CleanUpDrivers()
+                    MeasThread.Resume()
+                Else
+                    CleanUpDrivers()
+                    MeasThread = New Thread(AddressOf Engine)
+                    MeasThread.Name = "Measurement Engine"
+                    MeasThread.Priority = ThreadPriority.BelowNormal
+                    MeasThread.IsBackground = True
+                    MeasThread.Start()
+                End If
                 NextState = enumMeasurementState.eInit
             End SyncLock
         Catch ex As Exception
@@ -991,7 +1002,7 @@ Public Class MeasurementEngine
     ''' once.
     ''' </summary>
     Public Sub Abort()
-        SyncLock Thread.CurrentThread.Name & Now.ToOADate.ToString
+        SyncLock GetType(MeasurementEngine)
             If m_Trigger Then
                 If Not m_Aborted Then
                     ' Drift-monitor aborts give no cancel message.
@@ -1509,6 +1520,7 @@ Public Class MeasurementEngine
     ''' <summary>
     ''' Runs one state per pass and then sleeps dHoldOffMS (50 ms unless a state or Run changes
     ''' it). The loop ends when m_EnableThread is False, after which the TLS engine is disabled.
+    ''' Each pass holds the lock that the public methods take, and the sleep is outside it.
     ''' </summary>
     Public Sub Engine()
         Dim bErrorResult As Boolean
@@ -1516,8 +1528,8 @@ Public Class MeasurementEngine
         Dim bTestError As Boolean
         Static dHoldOffMS As Integer
 
-        SyncLock Thread.CurrentThread.Name & Now.ToOADate.ToString
             Do
+                SyncLock GetType(MeasurementEngine)
                 dHoldOffMS = 50 'default time to wait before processing next state
                 bTestError = False
                 ' While the laser reports settling, every pass is forced back into eLZ_Wait,
@@ -1867,7 +1879,8 @@ Public Class MeasurementEngine
                     dHoldOffMS = 3000
                     Select Case NextState 'Toggles between Idle (waiting for trigger to run test) and Run Test
                         ' An unhandled error during initialization or cleanup reports
-                        ' initialization complete and parks the engine in idle.
+                        ' initialization complete, ends it as eInit_Complete does and parks
+                        ' the engine in idle.
                         Case enumMeasurementState.eInit, _
                                 enumMeasurementState.eInit_PNA, _
                                 enumMeasurementState.eInit_TestSet, _
@@ -1878,6 +1891,8 @@ Public Class MeasurementEngine
                                 enumMeasurementState.eTest_Cleanup
 
                             RaiseEvent InitializationProgress(enumStatus.eComplete)
+                            m_InitializationInProgress = False
+                            m_Preset = False
                             NextState = enumMeasurementState.eIdle
                         Case enumMeasurementState.eIdle, _
                             enumMeasurementState.eTest_Setup, _
@@ -1940,6 +1955,7 @@ Public Class MeasurementEngine
                         End Select
                     End If
                 End Try
+                End SyncLock
                 ' The sleep is skipped once the thread is stopping, so shutdown is not
                 ' delayed.
                 If m_EnableThread Then Thread.Sleep(dHoldOffMS)
@@ -1948,7 +1964,6 @@ Public Class MeasurementEngine
             If Not IsNothing(oTLSEngine) Then
                 oTLSEngine.Enabled = False
             End If
-        End SyncLock
     End Sub
 
 #End Region

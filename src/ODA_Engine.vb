@@ -413,7 +413,7 @@ Friend Class tstGD_CD_Stepped
 
    Public Overrides ReadOnly Property TestName() As String
       Get
-         m_TestName = "Stepped GD/CD Measurement"
+         If Not m_EnablePMD Then m_TestName = "Stepped GD/CD Measurement"
          Return m_TestName
       End Get
    End Property

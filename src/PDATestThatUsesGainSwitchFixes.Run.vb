@@ -86,7 +86,7 @@ Partial Friend Class PDATestThatUsesGainSwitchFixes
                     Next
                     m_EstimatedTestTime = 420
                     NewData_P1.bTimeEstimateReady = True
-                    iPoint = dStopAtten
+                    iPoint = dStopAtten - dStartAtten
                     NextState = enumPDAState.eSetAttenAndModFreq
                 Case enumPDAState.eSetAttenAndModFreq
                     If m_oTLS.ThreadProtection(Me.GetType().Name, instAg816x.eThreadProtection.eAcquire) Then

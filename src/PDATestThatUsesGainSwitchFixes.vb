@@ -136,8 +136,8 @@ Partial Friend Class PDATestThatUsesGainSwitchFixes
         End Sub
 
         'SwitchPoints should be in terms of gain value,
-        'not wavelength.
-        'NOTE:  MUST BE OPTICAL SWITCH POINTS
+        'not wavelength: the analyzer's switch points, in the
+        'electrical dB that GainStage_FindGainStageForValue compares.
         Public Sub Init(ByVal ParamArray SwitchPoints() As Double)
             m_GSIndex = 0
             m_GainValueList.Clear()
@@ -190,10 +190,9 @@ Partial Friend Class PDATestThatUsesGainSwitchFixes
             Next i
         End Sub
 
-        'Should be in optical gain units
-        '(Gain value will be doubled when placed into Queue,
-        'electrical gain values otherwise get out of hand...
-        '...picture autoranging into the saturation zone
+        'Should be in optical gain units, as GetOpticalPowerAndPhase
+        'returns them (half the electrical dB); the switch points are
+        'halved to match.
         'NOTE:  MUST BE OPTICAL GAIN VALUES
         Public Sub AddGainValue(ByVal dVal As Double)
 

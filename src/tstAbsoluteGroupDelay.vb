@@ -291,6 +291,8 @@ Friend Class tstAbsoluteGroupDelay
                             m_oTLS.SetOutput("ON", CShort(m_TLSturnOnAttempts))
                             m_oTLS.AttenuationAuto = False
                             m_oTLS.ThreadProtection(Me.GetType.Name, instAg816x.eThreadProtection.eRelease)
+                            StoreState = enumAGDState.ePreS_FindInitialPhase
+                            NextState = enumAGDState.eAvgGrp_TakeSweep
                         End If
                     Else
                         ' In sub-test mode the TLS is left as is and the first sweep is taken

@@ -74,7 +74,7 @@ Friend Class tstDriftMonitor : Inherits tstObject
     Public Overrides Sub Initiate()
         m_RunCount += 1
         If (m_DemoMode = True) Then
-            Return
+            NextState = enumSWEPTPhaseState.eDemoMode
         Else
             ' Only the first run configures the PNA and TLS. Later runs go straight to sweeping
             ' with the settings from that first run.

@@ -35,12 +35,12 @@ Partial Class tstMeasureLength
             ' Save the incoming reference to the PNA and TLS instr obj
             m_oPNA = oPNA
             m_oTLS = oTLS
-
-            '
-            ' Instantiate the sub tests
-            '
-            m_otstAGD = New tstAbsoluteGroupDelay(oMeas, oNorm, oPNA, oTLS, SimulateData)
         End If
+
+        '
+        ' Instantiate the sub tests
+        '
+        m_otstAGD = New tstAbsoluteGroupDelay(oMeas, oNorm, oPNA, oTLS, SimulateData)
     End Sub
 
     ''' <summary>

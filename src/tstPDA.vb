@@ -346,12 +346,12 @@ Friend Class tstPDA
 					' Run clears it on entry.
 					m_EstimatedTestTime = 420
 					NewData_P1.bTimeEstimateReady = True
-					' Attenuation and the element index both start at the maximum attenuation and
-					' count down by 1 per point to index 0. So PDAElements(i) holds the reading
-					' taken at attenuation stopAtten minus the number of steps already done.
+					' Attenuation starts at its maximum and the element index at stopAtten - startAtten;
+					' both count down by 1 per point to index 0. So PDAElements(i) holds the reading
+					' taken at attenuation startAtten + i.
 					m_attenStep = m_stopAtten
 					m_modFreqIndex = 0
-					m_NoisePointCount = m_stopAtten
+					m_NoisePointCount = m_stopAtten - m_startAtten
 					NextState = enumPDAState.eSetAttenAndModFreq
 				Case enumPDAState.eSetAttenAndModFreq
 					If m_oTLS.ThreadProtection(Me.GetType().Name, instAg816x.eThreadProtection.eAcquire) Then
@@ -463,7 +463,7 @@ Friend Class tstPDA
 
 								m_NoisePointCount = m_NoisePointCount - 1
 								If m_NoisePointCount < 0 Then
-									m_NoisePointCount = m_stopAtten
+									m_NoisePointCount = m_stopAtten - m_startAtten
 									m_modFreqIndex = m_modFreqIndex + 1
 									' After the last frequency row, the TLS is put back to minimum
 									' attenuation, automatic attenuation and -5 power before Run

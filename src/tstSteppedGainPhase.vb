@@ -984,7 +984,7 @@ Partial Friend Class tstSteppedGainPhase
                     End If
 
                     ' At most 10 further estimates are tried before the last one is accepted.
-                    If Math.Abs(m_PNA_PhaseMargin - Math.Abs(dPhaseCal)) > 0.5 And iFrequencyCounter < 10 Then
+                    If Math.Abs((180 - m_PNA_PhaseMargin) - Math.Abs(dPhaseCal)) > 0.5 And iFrequencyCounter < 10 Then
                         iFrequencyCounter += 1
                         dFrequencyEstimate = ModulationFrequency
                         NextState = enumGainPhaseState.eAutoMod_StartWL

@@ -114,10 +114,10 @@ Namespace Stubs
                     If m_SweepArmed Then m_TriggerTime = Bench.Now()
                 Case "POW" : m_Power = Math.Min(Number(sArgument), Bench.Setting("LaserMaxPower"))
                 Case "POW?" : Reply(Scientific(m_Power))
-                Case "POW:ATT" : m_Attenuation = Math.Min(Math.Max(Number(sArgument), 0), Bench.Setting("LaserMaxAttenuation"))
+                Case "POW:ATT" : m_Attenuation = Math.Min(Math.Max(Number(sArgument), Bench.Setting("LaserMinAttenuation")), Bench.Setting("LaserMaxAttenuation"))
                 Case "POW:ATT?"
                     Select Case sArgument.Trim().ToUpperInvariant()
-                        Case "MIN" : Reply(Scientific(0))
+                        Case "MIN" : Reply(Scientific(Bench.Setting("LaserMinAttenuation")))
                         Case "MAX" : Reply(Scientific(Bench.Setting("LaserMaxAttenuation")))
                         Case Else : Reply(Scientific(m_Attenuation))
                     End Select

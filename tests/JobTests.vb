@@ -142,8 +142,8 @@ Public Class JobTests
         Assert.InRange(F.Norm.WavelengthOffset.RawDataValue, -Bench("LaserWavelengthError") - 0.0005, -Bench("LaserWavelengthError") + 0.0005)
         Dim oPort As ODANormPort = F.Norm.Results.Port1
         Dim aoElements As ODAPdaDataElement() = oPort.PDA.PDAArray(0).PDAElements
-        Assert.Equal(CInt(Bench("LaserMaxAttenuation")) + 1, aoElements.Length)
-        ' Element i was taken at i dB of attenuation.
+        ' Element i was taken at the laser's minimum attenuation plus i dB.
+        Assert.Equal(CInt(Bench("LaserMaxAttenuation") - Bench("LaserMinAttenuation")) + 1, aoElements.Length)
         Assert.InRange(aoElements(0).Gain - aoElements(30).Gain, 29.8, 30.2)
         Assert.True(aoElements(39).SigmaGain > aoElements(0).SigmaGain)
         Assert.True(Double.IsNaN(aoElements(40).SigmaGain))

@@ -28,6 +28,9 @@ Public Class SeparateEngineTests
             m_Engine.Abort()
             EngineFixture.WaitUntil(Function() Logged("InitializationProgress eAborted"), 30)
             m_Engine.Trigger(enumAcquisitionMode.eAbsoluteReference) = True
+            m_Engine.Preset()
+            EngineFixture.WaitUntil(Function() Logged("InitializationProgress eComplete") And Not m_Engine.InitializationInProgress, 60)
+            m_Engine.Dispose()
             Return Snapshot()
         End Function
 
@@ -74,12 +77,14 @@ Public Class SeparateEngineTests
     End Function
 
     <Fact>
-    Public Sub AbortDuringInitializationStopsTheEngine()
+    Public Sub AbortDuringInitializationStopsTheEngineUntilAPreset()
         Dim asLog As String() = RunIsolated(Function(o) o.AbortDuringInitialization())
+        Dim iRefused As Integer = Array.IndexOf(asLog, "1603 - Unable to trigger after incomplete initialization.")
 
         Assert.Contains("1600 - Unable to trigger while initialization is in progress.", asLog)
-        Assert.DoesNotContain("InitializationProgress eComplete", asLog)
-        Assert.Equal("1603 - Unable to trigger after incomplete initialization.", asLog.Last())
+        Assert.True(iRefused > 0)
+        Assert.DoesNotContain("InitializationProgress eComplete", asLog.Take(iRefused))
+        Assert.Contains("InitializationProgress eComplete", asLog.Skip(iRefused))
     End Sub
 
     <Fact>
