@@ -959,8 +959,8 @@ Friend Class instAg816x
     Public Sub CleanUp()
         'called at exit, use to cleanup or release resources as required
         m_bIOEnabled = False
-        ' When constructed with EnableTLS False, m_oIODriver is Nothing at this point.
-        m_oIODriver.CleanUp()
+        ' When constructed with EnableTLS False, m_oIODriver is Nothing and there is nothing to release.
+        If Not m_oIODriver Is Nothing Then m_oIODriver.CleanUp()
         m_bHasBeenSetup = False
 
     End Sub
@@ -1034,7 +1034,7 @@ Friend Class instAg816x
         VerifyFirmwareRevision = bResult
     End Function
 
-    Public Function VerifyMainFrameIDN(ByVal sSupportedMainFrames() As String, ByVal dSupportedFirmware As Double, Optional ByVal sFailInfo As String = "") As Boolean
+    Public Function VerifyMainFrameIDN(ByVal sSupportedMainFrames() As String, ByVal dSupportedFirmware As Double, Optional ByRef sFailInfo As String = "") As Boolean
         Dim bDoNotCheck As Boolean
         Dim bResult As Boolean
         Dim iMainFrameIndex As Integer
@@ -1105,7 +1105,7 @@ Friend Class instAg816x
         End Try
     End Function
 
-    Public Function VerifyModuleIDN(ByVal sSupportedModules() As String, ByVal dSupportedFirmware As Double, Optional ByVal sFailInfo As String = "") As Boolean
+    Public Function VerifyModuleIDN(ByVal sSupportedModules() As String, ByVal dSupportedFirmware As Double, Optional ByRef sFailInfo As String = "") As Boolean
         Dim bDoNotCheck As Boolean
         Dim bResult As Boolean
         Dim iModuleIndex As Integer
@@ -1426,12 +1426,12 @@ Friend Class instAg816x
                 ' GetMaxPowerForRange sets the sweep speed to 40 nm/s, so after this loop the
                 ' speed is 40, not SwpSpeed. A reading above 20 dBm narrows the range by 0.010 nm
                 ' at each end and retries. The loop ends on a reading of 20 dBm or less, or when
-                ' MinWL equals WLMidRange.
+                ' MinWL reaches WLMidRange.
                 NewMaxPwrHigh = GetMaxPowerForRange(MinWL, MaxWL, 40)
                 If NewMaxPwrHigh > 20.0 Then
                     MinWL = MinWL + 0.010
                     MaxWL = MaxWL - 0.010
-                    If MinWL = WLMidRange Then
+                    If MinWL >= WLMidRange Then
                         Exit Do
                     End If
                 Else
@@ -1892,15 +1892,14 @@ Friend Class instAg816x
             If m_bIOEnabled Then
                 m_oIODriver.WriteIO(":SOURce:WAVElength? MIN")
                 m_oIODriver.ReadIO(sRcv, 80)
-                fMinWL = Val(sRcv)
+                fMinWL = Val(sRcv) * (10 ^ 9)
 
                 m_oIODriver.WriteIO(":SOURce:WAVElength? MAX")
                 m_oIODriver.ReadIO(sRcv, 80)
-                fMaxWL = Val(sRcv)
+                fMaxWL = Val(sRcv) * (10 ^ 9)
             Else
-                ' Demo mode returns 1510 and 1640 whatever the module is. Instrument replies are
-                ' returned as Val reads them, without the 10^9 scaling used in
-                ' GetMinMaxWavelengths.
+                ' Demo mode returns 1510 and 1640 whatever the module is. Instrument replies in
+                ' metres are scaled to nm by 10^9, as in GetMinMaxWavelengths.
                 fMinWL = 1510
                 fMaxWL = 1640
             End If

@@ -256,15 +256,16 @@ Friend Class instAg880x
 	''' </summary>
 	Public Property GainStageSwitchPointLow(Optional ByVal eSource As enumPNASource = enumPNASource.eA) As Double
 		Get
-			' CreateSubKey opens the key and creates it if absent.
-			regKey = Registry.LocalMachine.CreateSubKey(keyString)
+			' The key is opened read-only, so reading needs no rights to create it. A missing key
+			' is Nothing, and the read below then falls back to the default.
+			regKey = Registry.LocalMachine.OpenSubKey(keyString)
 			Select Case eSource
 				Case enumPNASource.eA
 					If m_GainStageSwitchPointLow_A = Nothing Then
 						Try
 							' A missing or non-numeric registry value parses to 0 and falls
 							' back to -17.
-							m_GainStageSwitchPointLow_A = Val(regKey.GetValue("SwitchPointLow_A"))
+							m_GainStageSwitchPointLow_A = Val(regKey?.GetValue("SwitchPointLow_A"))
 							If m_GainStageSwitchPointLow_A = Nothing Then m_GainStageSwitchPointLow_A = -17
 						Catch Ex As Exception
 							Console.WriteLine(Ex.ToString)
@@ -275,7 +276,7 @@ Friend Class instAg880x
 				Case enumPNASource.eB
 					If m_GainStageSwitchPointLow_B = Nothing Then
 						Try
-							m_GainStageSwitchPointLow_B = Val(regKey.GetValue("SwitchPointLow_B"))
+							m_GainStageSwitchPointLow_B = Val(regKey?.GetValue("SwitchPointLow_B"))
 							If m_GainStageSwitchPointLow_B = Nothing Then m_GainStageSwitchPointLow_B = -17
 						Catch Ex As Exception
 							Console.WriteLine(Ex.ToString)
@@ -306,14 +307,14 @@ Friend Class instAg880x
 	End Property
 	Public Property GainStageSwitchPointHigh(Optional ByVal eSource As enumPNASource = enumPNASource.eA) As Double
 		Get
-			regKey = Registry.LocalMachine.CreateSubKey(keyString)
+			regKey = Registry.LocalMachine.OpenSubKey(keyString)
 			Select Case eSource
 				Case enumPNASource.eA
 					If m_GainStageSwitchPointHigh_A = Nothing Then
 						Try
 							' A missing or non-numeric registry value parses to 0 and falls
 							' back to -36.
-							m_GainStageSwitchPointHigh_A = Val(regKey.GetValue("SwitchPointHigh_A"))
+							m_GainStageSwitchPointHigh_A = Val(regKey?.GetValue("SwitchPointHigh_A"))
 							If m_GainStageSwitchPointHigh_A = Nothing Then m_GainStageSwitchPointHigh_A = -36
 						Catch Ex As Exception
 							Console.WriteLine(Ex.ToString)
@@ -324,7 +325,7 @@ Friend Class instAg880x
 				Case enumPNASource.eB
 					If m_GainStageSwitchPointHigh_B = Nothing Then
 						Try
-							m_GainStageSwitchPointHigh_B = Val(regKey.GetValue("SwitchPointHigh_B"))
+							m_GainStageSwitchPointHigh_B = Val(regKey?.GetValue("SwitchPointHigh_B"))
 							If m_GainStageSwitchPointHigh_B = Nothing Then m_GainStageSwitchPointHigh_B = -36
 						Catch Ex As Exception
 							Console.WriteLine(Ex.ToString)
@@ -1290,7 +1291,7 @@ Friend Class instAg880x
 	' Returns False if no switch point exists, otherwise True
 	Public Function GainStage_CheckArrayForSwitchPoints(ByVal arPower() As Single, _
 	ByVal eSource As enumPNASource, Optional ByRef iGainStage As Integer = Nothing, _
-	Optional ByVal iSwitchIndex As Integer = Nothing, _
+	Optional ByRef iSwitchIndex As Integer = Nothing, _
 	Optional ByVal ePwrUnit As enumPwrUnit = enumPwrUnit.edBe) As Boolean
 		' Fewer than two points gives False. Each point is compared with the stage of point 0,
 		' values are scaled by ePwrUnit, and iGainStage returns the stage of point 0 or of the

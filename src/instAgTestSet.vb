@@ -162,6 +162,7 @@ Friend Class instAgTestSet
 
         Try
             If m_bIOEnabled = True Then
+                SyncLock GetType(instAgTestSet)
                 pllPutPortCData(0)
 
                 pllPutPortCData(3)
@@ -181,13 +182,14 @@ Friend Class instAgTestSet
                             cpld_serial_read_array(bit_index) = 1
                     End Select
 
-                    ' On the clock-high write this routine drives the data line with the bit just
-                    ' read. PutAllCpldSerialBits drives it with the written bit instead.
-                    pllPutPortCData(3 + 4 * cpld_serial_read_array(bit_index) + 8)
+                    ' The clock-high write keeps the written bit on the data line, as in
+                    ' PutAllCpldSerialBits, so the clock edge latches the shadow bit.
+                    pllPutPortCData(3 + 4 * cpld_serial_write_array(bit_index) + 8)
                 Next bit_index
 
                 pllPutPortCData(0)
 
+                End SyncLock
             End If
 
         Catch ex As System.Threading.ThreadAbortException
@@ -219,8 +221,8 @@ Friend Class instAgTestSet
         Try
             If m_bIOEnabled = True Then
                 SyncLock GetType(instAgTestSet)
-                    ' This lock is the one ThreadProtection uses. It serializes single port writes
-                    ' only; it does not keep a multi-write bit sequence together.
+                    ' This lock is the one ThreadProtection uses. The transfer routines hold it for
+                    ' their whole bit sequence, so sequences from two threads do not interleave.
                     CType(m_oIODriver, AgilentPNA835x.IHWAuxIO2).PortCData = Value
                 End SyncLock
             End If
@@ -267,6 +269,7 @@ Friend Class instAgTestSet
 
         Try
             If m_bIOEnabled = True Then
+                SyncLock GetType(instAgTestSet)
 
                 'Init Arrays to all zeroes
                 For loopCount = 0 To NUM_HEATER_ADC_BITS - 1
@@ -319,6 +322,7 @@ Friend Class instAgTestSet
                 ' When IO is disabled, or on a thread abort, the function returns the Integer
                 ' default of 0.
                 pllGetHeaterADCValue = bit_value
+                End SyncLock
             End If
         Catch ex As System.Threading.ThreadAbortException
             'Ignore
@@ -362,6 +366,7 @@ Friend Class instAgTestSet
 
         Try
             If m_bIOEnabled Then
+                SyncLock GetType(instAgTestSet)
                 'Clear bit array
                 For loopCount = 0 To (NUM_HEATER_DAC_WRITE_SEQUENCE_BITS - 1)
                     bit_array(loopCount) = 0
@@ -419,6 +424,7 @@ Friend Class instAgTestSet
                 ' The sequence ends with every port line low, as the other transfers here do, so
                 ' the next one starts from zero.
                 pllPutPortCData(0)
+                End SyncLock
             End If
         Catch ex As System.Threading.ThreadAbortException
             'Ignore
@@ -453,6 +459,7 @@ Friend Class instAgTestSet
 
         Try
             If m_bIOEnabled = True Then
+                SyncLock GetType(instAgTestSet)
 
                 Clear_Read_Array()
 
@@ -479,6 +486,7 @@ Friend Class instAgTestSet
 
 
                 pllPutPortCData(0)
+                End SyncLock
             End If
         Catch ex As System.Threading.ThreadAbortException
             'Ignore
@@ -558,6 +566,7 @@ Friend Class instAgTestSet
 
         Try
             If m_bIOEnabled = True Then
+                SyncLock GetType(instAgTestSet)
 
                 ' The shadow array is updated before clocking, so the new value is among the bits
                 ' sent and later full exchanges keep it.
@@ -581,6 +590,7 @@ Friend Class instAgTestSet
                 Next bit_index
 
                 pllPutPortCData(0)
+                End SyncLock
             End If
         Catch ex As System.Threading.ThreadAbortException
             'Ignore

@@ -41,6 +41,8 @@ Friend Class instTLSEngine
 
     Public ReadOnly Property LZ_Window() As Double
         Get
+            ' The window is empty until a check has read unit 0.
+            If m_LZ_Window = "" Then Return Double.NaN
             Return m_LZ_Window
         End Get
     End Property
@@ -236,9 +238,7 @@ Friend Class instTLSEngine
     'This function toggles the LASER On/Off
     Public Sub LaserState(ByVal bOn As Boolean)
 
-        Dim sThreadName As String
-        sThreadName = System.Threading.Thread.CurrentThread.Name & Now.ToOADate().ToString()
-        System.Threading.Monitor.Enter(sThreadName)
+        System.Threading.Monitor.Enter(GetType(instTLSEngine))
         Dim sAction As String
         Try
             If bOn Then
@@ -286,13 +286,9 @@ Friend Class instTLSEngine
                         t.SetSweepState("0")
                         t.OutputState = bOn
                     Catch ex As Exception
-                        ' A failure within the first 5 seconds is swallowed and the unit is
-                        ' released below. Only after 5 seconds is it released here and reported as
-                        ' 1004.
-                        If Now.ToOADate() * 86400 - d86038x > 5 Then
-                            t.ThreadProtection(Me.GetType.Name, instAg816x.eThreadProtection.eRelease)
-                            Throw New ODA_VISAException(1004, "Unable to " & sAction & " TLS output!")
-                        End If
+                        ' A failure releases the unit and is reported as 1004.
+                        t.ThreadProtection(Me.GetType.Name, instAg816x.eThreadProtection.eRelease)
+                        Throw New ODA_VISAException(1004, "Unable to " & sAction & " TLS output!")
 
                     End Try
                     t.ThreadProtection(Me.GetType.Name, instAg816x.eThreadProtection.eRelease)
@@ -300,7 +296,7 @@ Friend Class instTLSEngine
                 t = Nothing
             End If
         Finally
-            System.Threading.Monitor.Exit(sThreadName)
+            System.Threading.Monitor.Exit(GetType(instTLSEngine))
         End Try
 
     End Sub
@@ -357,8 +353,9 @@ Friend Class instTLSEngine
                             Else
                                 '  An Unidentified command error - VISA/GPIB error
                             End If
-                            ' Returns the result reached so far. While it is False, Engine stays
-                            ' in smInit_Preset and retries on the next pass.
+                            ' Returns False, so Engine stays in smInit_Preset and retries on the
+                            ' next pass, even when an earlier unit was preset.
+                            Init_Preset = False
                             Exit Function
                         End Try
                         t = 3
@@ -588,12 +585,14 @@ Friend Class instTLSEngine
                             ar816x(i).LZ_PerformAuto()
                         Else
                             ' Returns False, so Engine stays in smAutoLZ and retries after 33 ms.
-                            ' With TLS disabled the result is also False.
                             Exit Function
                         End If
                     End If
                 Next i
 
+                LZ_Initiate = True
+            Else
+                ' With TLS disabled there is nothing to zero, so the lambda zero completes.
                 LZ_Initiate = True
             End If
 
@@ -626,7 +625,7 @@ Friend Class instTLSEngine
                 Next
                 LZ_WaitComplete = True
             Else
-                LZ_WaitComplete()
+                LZ_WaitComplete = True
             End If
         Catch ex As Exception
             LZ_WaitComplete = False

@@ -42,6 +42,15 @@ Public Class SeparateEngineTests
             Return Snapshot()
         End Function
 
+        Public Function LambdaZeroWithoutHardware() As String()
+            m_Engine = New MeasurementEngine(New ODAMeasure, New ODANormal, False)
+            EngineFixture.WaitUntil(Function() Logged("InitializationProgress eComplete") And Not m_Engine.InitializationInProgress, 60)
+            m_Engine.ForceLambdaZero()
+            EngineFixture.WaitUntil(Function() Logged("Laser Settling Complete."), 30)
+            m_Engine.Dispose()
+            Return Snapshot()
+        End Function
+
         Private Function Logged(ByVal sEntry As String) As Boolean
             SyncLock m_Log
                 Return m_Log.Contains(sEntry)
@@ -85,6 +94,13 @@ Public Class SeparateEngineTests
         Assert.True(iRefused > 0)
         Assert.DoesNotContain("InitializationProgress eComplete", asLog.Take(iRefused))
         Assert.Contains("InitializationProgress eComplete", asLog.Skip(iRefused))
+    End Sub
+
+    <Fact>
+    Public Sub ForcedLambdaZeroCompletesWithoutHardware()
+        Dim asLog As String() = RunIsolated(Function(o) o.LambdaZeroWithoutHardware())
+
+        Assert.Contains("Laser Settling In Progress.  Please wait...", asLog)
     End Sub
 
     <Fact>
