@@ -589,12 +589,10 @@ Friend Class instTLSEngine
                         End If
                     End If
                 Next i
-
-                LZ_Initiate = True
-            Else
-                ' With TLS disabled there is nothing to zero, so the lambda zero completes.
-                LZ_Initiate = True
             End If
+            ' Every detected unit has started its lambda zero. With TLS disabled there is nothing
+            ' to zero, so the lambda zero completes as well.
+            LZ_Initiate = True
 
         Catch ex As Exception
             Throw ex
