@@ -1005,8 +1005,9 @@ Public Class MeasurementEngine
         SyncLock GetType(MeasurementEngine)
             If m_Trigger Then
                 If Not m_Aborted Then
-                    ' Drift-monitor aborts give no cancel message.
-                    If oTest.TestType <> enumTestType.eDriftMonitor Then
+                    ' Drift-monitor aborts give no cancel message. Before the first test is set
+                    ' up there is no test yet, and the message is given.
+                    If oTest Is Nothing OrElse oTest.TestType <> enumTestType.eDriftMonitor Then
                         RaiseEvent NewStatus(EventLogEntryType.Information, True, "Attempting to cancel the measurement.  Please be patient...", "", False)
                     End If
                     'Stop constant triggering
@@ -1776,8 +1777,8 @@ Public Class MeasurementEngine
                             'Do nothing here
                         Case Else
                             ' An unknown state is sent to cleanup and reported as 1400.
-                            NextState = enumMeasurementState.eTest_Cleanup
                             RaiseEvent NewStatus(EventLogEntryType.Error, True, "1400 - Measurement Engine entered invalid state (" & NextState.ToString & ")", "", True)
+                            NextState = enumMeasurementState.eTest_Cleanup
                     End Select
                     ' While a preset is pending, any state outside the initialization sequence
                     ' is replaced by eInit after the pass, so a running test cannot continue

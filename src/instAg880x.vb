@@ -286,6 +286,7 @@ Friend Class instAg880x
 					GainStageSwitchPointLow = m_GainStageSwitchPointLow_B
 
 			End Select
+			regKey?.Close()
 		End Get
 		Set(ByVal Value As Double)
 			' The cache is updated before the registry write. If the write fails, this
@@ -334,6 +335,7 @@ Friend Class instAg880x
 					End If
 					GainStageSwitchPointHigh = m_GainStageSwitchPointHigh_B
 			End Select
+			regKey?.Close()
 		End Get
 		Set(ByVal Value As Double)
 			Try

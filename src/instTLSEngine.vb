@@ -638,6 +638,7 @@ Friend Class instTLSEngine
         Dim d_LZ_TimeRemaining As Double
         Dim Buffer As String = "", sLZ As String = ""
         Dim i As Integer
+        Dim bProtected As Boolean
 
 
         Try
@@ -655,7 +656,7 @@ Friend Class instTLSEngine
                 If t.Detected Then
 
                     If t.ThreadProtection(Me.GetType.Name, instAg816x.eThreadProtection.eAcquire) = True Then
-
+                        bProtected = True
                         t.LZ_GetInfo(d_LZ_TimeRemaining, d_LZ_Window)
                         ' Converts seconds to minutes. 1830 s gives 30.5, which Math.Round (round
                         ' half to even) turns into "30". The value passed on is whole minutes.
@@ -670,6 +671,7 @@ Friend Class instTLSEngine
                         m_LZ_Window = Buffer.TrimEnd(CChar(vbTab))
                         m_LZ_TimeRemaining = sLZ.TrimEnd(CChar(vbTab))
                         t.ThreadProtection(Me.GetType.Name, instAg816x.eThreadProtection.eRelease)
+                        bProtected = False
                     End If
                 End If
                 t = Nothing
@@ -698,7 +700,8 @@ Friend Class instTLSEngine
             'log this error and exit.                     'EVENTLOG 2  logging this error
             Throw New ApplicationException(exp.Message, exp.InnerException)
         Finally
-            ar816x(0).ThreadProtection(Me.GetType.Name, instAg816x.eThreadProtection.eRelease)
+            ' Only a protection that this check acquired and has not yet released is released.
+            If bProtected Then ar816x(0).ThreadProtection(Me.GetType.Name, instAg816x.eThreadProtection.eRelease)
 
         End Try
     End Function

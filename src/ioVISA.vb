@@ -250,6 +250,10 @@ Friend Class ioVISA
                 End If
             Catch ex As ODA_VISAException
                 'Mask VISA errors with IOVISA error
+                ' A session that was opened before the error is closed first.
+                If Not m_iInstHandle = 0 Then
+                    niVISA32.viClose(m_iInstHandle)
+                End If
                 Throw New ODA_VISAException(ex.Number, ex.Message)
             Catch ex As System.Exception
                 ' Only non-VISA failures reach this block. VISA status errors keep their
@@ -467,6 +471,7 @@ Friend Class ioVISA
                             sRetString = sRetString & ControlChars.Tab & sInstring
                         Next
                     End If
+                    niVISA32.viClose(lHandleFind)
                     Return sRetString
                 End If
             Else

@@ -462,9 +462,10 @@ Friend Class tstAbsoluteGroupDelay
 
                     Return True
                 Case Else
+                    Dim sInvalidState As String = NextState.ToString()
                     NextState = enumAGDState.eInit
                     Throw New ODA_Exception(1400, _
-                                            "AbsoluteGroupDelay Engine entered invalid state (" & NextState.ToString() & ")")
+                                            "AbsoluteGroupDelay Engine entered invalid state (" & sInvalidState & ")")
             End Select
 
         Catch ex_VISA As ODA_VISAException

@@ -201,6 +201,8 @@ Partial Friend Class tstGainStages
         m_TLS_PowerLevel = CurrentMeasSettings.TLSParams.TLSHighPower
 
         'set ranges class vars 4 searching
+        m_Port1Enabled = False
+        m_Port2Enabled = False
         Select Case m_oNorm.MeasSettingsCopy.PortMode
             Case ePortsEnabled.Port1
                 m_Port1Enabled = True

@@ -206,10 +206,10 @@ Friend Class tstQuickModBias
 
         Try
 
-            ' hh is the 12-hour field, so the same name can recur twelve hours apart. An existing
+            ' HH is the 24-hour field, so each second of the day gives its own name. An existing
             ' file of that name is deleted rather than appended to. The read-only attribute is
             ' cleared first because File.Delete fails on read-only files. Errors here are ignored.
-            m_LogFile = Application.StartupPath & "\ModBias_" & Format(Now(), "yyyyMMdd_hhmmss") & ".txt"
+            m_LogFile = Application.StartupPath & "\ModBias_" & Format(Now(), "yyyyMMdd_HHmmss") & ".txt"
             If IO.File.Exists(m_LogFile) Then
                 IO.File.SetAttributes(m_LogFile, IO.FileAttributes.Normal)
                 IO.File.Delete(m_LogFile)

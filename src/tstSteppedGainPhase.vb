@@ -222,7 +222,7 @@ Partial Friend Class tstSteppedGainPhase
                 ' Each instance gets a new timestamped wave meter log, and an existing file of
                 ' that name is replaced.
                 m_WM_FileName = Application.StartupPath & _
-                                "\Wave_Meter_" & Format(Now(), "yyyyMMdd_hhmmss") & ".txt"
+                                "\Wave_Meter_" & Format(Now(), "yyyyMMdd_HHmmss") & ".txt"
                 If System.IO.File.Exists(m_WM_FileName) Then
                     System.IO.File.SetAttributes(m_WM_FileName, FileAttributes.Normal)
                     System.IO.File.Delete(m_WM_FileName)
@@ -380,6 +380,8 @@ Partial Friend Class tstSteppedGainPhase
 
         If oSettings.MWMParams.Enabled And oSettings.MWMParams.Detected Then
             m_TLSWavelengthOffset = m_oNorm.WavelengthOffset.RawDataValue
+        Else
+            m_TLSWavelengthOffset = 0
         End If
         m_TLS_PowerLevel = m_oMeas.Settings.TLSParams.TLSHighPower
         m_oMeas.Settings.TLSParams.AttenuationOutput2 = Double.NaN
@@ -1012,11 +1014,12 @@ Partial Friend Class tstSteppedGainPhase
                     End If
                 Case Else
                     ' An unknown state resets to eInit before the exception, so a later call
-                    ' starts over.
+                    ' starts over. The message names the unknown state.
+                    Dim sInvalidState As String = NextState.ToString
                     NextState = enumGainPhaseState.eInit
                     Throw New ODA_Exception(1400, _
                                             "GainPhase Engine entered invalid state (" & _
-                                            NextState.ToString & ")")
+                                            sInvalidState & ")")
             End Select
         Catch ex As ODA_VISAException
             If (ex.Number = 1000) Or _
@@ -2208,7 +2211,8 @@ Partial Friend Class tstSteppedGainPhase
             m_oTS = Nothing
             m_oMWM = Nothing
             m_SmoothFIR = Nothing
-            If glbVars.bIAMAPROTO Then
+            ' The log is open only once a first non-demo Initiate has opened it.
+            If glbVars.bIAMAPROTO And FILE_PW <> 0 Then
                 WriteLine(FILE_PW, "Dispose", TimeString, DateString)
                 FileClose(FILE_PW)
             End If

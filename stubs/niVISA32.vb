@@ -65,6 +65,7 @@ Public Module niVISA32
         SyncLock m_Sessions
             m_Sessions.Remove(vi)
             m_Unread.Remove(vi)
+            m_FindLists.Remove(vi)
         End SyncLock
         Return VI_SUCCESS
     End Function
