@@ -29,14 +29,14 @@ Public Class SeparateEngineTests
             EngineFixture.WaitUntil(Function() Logged("InitializationProgress eAborted"), 30)
             m_Engine.Trigger(enumAcquisitionMode.eAbsoluteReference) = True
             m_Engine.Preset()
-            EngineFixture.WaitUntil(Function() Logged("InitializationProgress eComplete") And Not m_Engine.InitializationInProgress, 60)
+            WaitForInitialization()
             m_Engine.Dispose()
             Return Snapshot()
         End Function
 
         Public Function ShutDown() As String()
             m_Engine = New MeasurementEngine(New ODAMeasure, New ODANormal, True)
-            EngineFixture.WaitUntil(Function() Logged("InitializationProgress eComplete") And Not m_Engine.InitializationInProgress, 60)
+            WaitForInitialization()
             m_Engine.KillThreads()
             m_Engine.Trigger(enumAcquisitionMode.eAbsoluteReference) = True
             Return Snapshot()
@@ -44,12 +44,16 @@ Public Class SeparateEngineTests
 
         Public Function LambdaZeroWithoutHardware() As String()
             m_Engine = New MeasurementEngine(New ODAMeasure, New ODANormal, False)
-            EngineFixture.WaitUntil(Function() Logged("InitializationProgress eComplete") And Not m_Engine.InitializationInProgress, 60)
+            WaitForInitialization()
             m_Engine.ForceLambdaZero()
             EngineFixture.WaitUntil(Function() Logged("Laser Settling Complete."), 30)
             m_Engine.Dispose()
             Return Snapshot()
         End Function
+
+        Private Sub WaitForInitialization()
+            EngineFixture.WaitUntil(Function() Logged("InitializationProgress eComplete") And Not m_Engine.InitializationInProgress, 60)
+        End Sub
 
         Private Function Logged(ByVal sEntry As String) As Boolean
             SyncLock m_Log
