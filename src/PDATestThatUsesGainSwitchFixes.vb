@@ -417,7 +417,7 @@ Partial Friend Class PDATestThatUsesGainSwitchFixes
         'Clear display and status bytes
         m_oPNA.ClearAllWindows()
         'Sets the trigger signal before setting up the measurements
-        m_oPNA.TriggerSignal = CType(3, AgilentPNA835x.NATriggerSignal)
+        m_oPNA.TriggerSignal = AgilentPNA835x.NATriggerSignal.naTriggerManual
 
         'Use port-I on scalar for phase analysis
         'to prevent smoothing bugs.
@@ -530,10 +530,10 @@ Partial Friend Class PDATestThatUsesGainSwitchFixes
 
         m_oPNA.Channel_Events(True)
         'Set the trigger type for taking data
-        m_oPNA.TriggerType = CType(0, AgilentPNA835x.NATriggerType)
+        m_oPNA.TriggerType = AgilentPNA835x.NATriggerType.naTriggerTypeGlobal
 
         'Set the trigger signal for taking data
-        m_oPNA.TriggerSignal = CType(0, AgilentPNA835x.NATriggerSignal)
+        m_oPNA.TriggerSignal = AgilentPNA835x.NATriggerSignal.naTriggerInternal
 
 
     End Sub

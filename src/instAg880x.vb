@@ -682,7 +682,7 @@ Friend Class instAg880x
 		End Try
 	End Function
 
-	Public Sub SetMode(ByVal Measurement As Integer, Optional ByVal eMode As NADataFormat = NADataFormat.NA_DATA_FORMAT_MLOG)
+	Public Sub SetMode(ByVal Measurement As Integer, Optional ByVal eMode As NADataFormat = NADataFormat.naDataFormat_Phase)
 		Try
 			If m_bIOEnabled Then
 				m_oIODriver.Measurements.Item(Measurement).Format = eMode
@@ -1136,7 +1136,7 @@ Friend Class instAg880x
 	''' With IO disabled, GetMean returns 1, so the result is 0.5 - dTLSPower.
 	''' </summary>
 	Public Function GetMeanOpticalPower(ByVal Measurement As Integer, ByVal dTLSPower As Double) As Double
-		Return GetMean(Measurement, NADataFormat.NA_DATA_FORMAT_MLINEAR) / 2.0# - dTLSPower
+		Return GetMean(Measurement, NADataFormat.naDataFormat_LogMag) / 2.0# - dTLSPower
 	End Function
 	''' <summary>
 	''' The measurement format is left changed to DataFormat after the read. The same applies to
@@ -1158,7 +1158,7 @@ Friend Class instAg880x
 	Public Sub SetTriggerON()
 		Try
 			If m_bIOEnabled Then
-				m_oIODriver.TriggerSignal = NATriggerSignal.NA_TRIGGER_IMMEDIATE
+				m_oIODriver.TriggerSignal = NATriggerSignal.naTriggerInternal
 			End If
 		Catch Ex As Exception
 			Throw (New ODA_PNAException(UN_ERROR, Ex.ToString))
@@ -1176,7 +1176,7 @@ Friend Class instAg880x
 	Public Sub SetTriggerHigh()
 		Try
 			If m_bIOEnabled Then
-				m_oIODriver.TriggerSignal = NATriggerSignal.NA_TRIGGER_IMMEDIATE
+				m_oIODriver.TriggerSignal = NATriggerSignal.naTriggerInternal
 			End If
 		Catch Ex As Exception
 			Throw (New ODA_PNAException(UN_ERROR, Ex.ToString))
@@ -1434,8 +1434,8 @@ Friend Class instAg880x
 
 				' getScalar fills the buffer starting from the element passed by reference, so
 				' the buffer must already hold iNumPts elements.
-				m_oIArrayTransfer.getScalar(NADataStore.NA_MEAS_DATA_FORMATTED, NADataFormat.NA_DATA_FORMAT_MLOG, iNumPts, m_axTempPhase(0))
-				m_oIArrayTransfer.getScalar(NADataStore.NA_MEAS_DATA_FORMATTED, NADataFormat.NA_DATA_FORMAT_MLINEAR, iNumPts, m_axTempGain(0))
+				m_oIArrayTransfer.getScalar(NADataStore.NA_MEAS_DATA_FORMATTED, NADataFormat.naDataFormat_Phase, iNumPts, m_axTempPhase(0))
+				m_oIArrayTransfer.getScalar(NADataStore.NA_MEAS_DATA_FORMATTED, NADataFormat.naDataFormat_LogMag, iNumPts, m_axTempGain(0))
 
 				' bGainStageSwitch is always returned False. bLowPowerWarning is only ever set
 				' True, so the caller must reset it before each call.

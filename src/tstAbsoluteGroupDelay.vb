@@ -258,8 +258,8 @@ Friend Class tstAbsoluteGroupDelay
                     ' setup PNA
                     If Not m_SubTest Then
                         m_oPNA.ClearAllWindows()
-                        m_oPNA.TriggerType = AgilentPNA835x.NATriggerType.TMA
-                        m_oPNA.TriggerSignal = AgilentPNA835x.NATriggerSignal.InternalTrigger
+                        m_oPNA.TriggerType = AgilentPNA835x.NATriggerType.naTriggerTypeChannel
+                        m_oPNA.TriggerSignal = AgilentPNA835x.NATriggerSignal.naTriggerInternal
                         m_oPNA.SetAR(m_PNA_Channel, instAg880x.enumPNAReference.eR, _
                                         m_Port, instAg880x.enumPNAWindow.eWindow1)
                         m_oPNA.SetCWTimeMode(m_PNA_Channel)
@@ -267,7 +267,7 @@ Friend Class tstAbsoluteGroupDelay
                         m_oPNA.SetIfbw(m_PNA_Channel, CSng(m_IFbandwidth))
                         m_oPNA.SetNumPoints(m_PNA_Channel, CShort(m_NumPoints))
                         m_oPNA.SetIntrpolcal(m_PNA_Channel, True)
-                        m_oPNA.SetMode(m_PNA_Channel, AgilentPNA835x.NADataFormat.PHASE)
+                        m_oPNA.SetMode(m_PNA_Channel, AgilentPNA835x.NADataFormat.naDataFormat_Phase)
                         m_oPNA.SetStats(m_PNA_Channel, True)
                         m_oPNA.SetSweepAuto(m_PNA_Channel)
                         m_oPNA.SetDAC(instAg880x.enumDACChannel.eDAC1, m_PNA_ModBias)
@@ -314,11 +314,11 @@ Friend Class tstAbsoluteGroupDelay
                         NextState = StoreState
                     End If
                 Case (NextState = enumAGDState.ePreS_FindInitialPhase)
-                    m_InitialPhase = m_oPNA.GetMean(m_PNA_Channel, AgilentPNA835x.NADataFormat.PHASE)
+                    m_InitialPhase = m_oPNA.GetMean(m_PNA_Channel, AgilentPNA835x.NADataFormat.naDataFormat_Phase)
                     ' A mean log magnitude below -80 flags low power on the port being measured.
                     ' The flag is cleared at the start of every call, so it is only set on the
                     ' call that detects it.
-                    If m_oPNA.GetMean(m_PNA_Channel, AgilentPNA835x.NADataFormat.SLOG) < -80.0# Then
+                    If m_oPNA.GetMean(m_PNA_Channel, AgilentPNA835x.NADataFormat.naDataFormat_LogMag) < -80.0# Then
                         If m_Port = enumTestPort.ePort1 Then
                             NewData_P1.bLowPowerWarning = True
                         Else
@@ -334,7 +334,7 @@ Friend Class tstAbsoluteGroupDelay
                     StoreState = enumAGDState.ePreS_FindBeginningPhaseOffset
                     NextState = enumAGDState.eAvgGrp_TakeSweep
                 Case (NextState = enumAGDState.ePreS_FindBeginningPhaseOffset)
-                    m_BeginningPhaseOffset = m_oPNA.GetMean(m_PNA_Channel, AgilentPNA835x.NADataFormat.PHASE)
+                    m_BeginningPhaseOffset = m_oPNA.GetMean(m_PNA_Channel, AgilentPNA835x.NADataFormat.naDataFormat_Phase)
                     m_LoopCnt = 0
                     m_CurrentFreqOffset = 0.0#
                     m_PreviousFreqOffset = 0.0#
@@ -354,7 +354,7 @@ Friend Class tstAbsoluteGroupDelay
                     m_oPNA.SetCWFrequency(m_PNA_Channel, m_StartModFreq + m_CurrentFreqOffset)
                     NextState = enumAGDState.eAvgGrp_TakeSweep
                 Case (NextState = enumAGDState.eStg1_CheckPhase)
-                    m_CurrentPhase = m_oPNA.GetMean(m_PNA_Channel, AgilentPNA835x.NADataFormat.PHASE)
+                    m_CurrentPhase = m_oPNA.GetMean(m_PNA_Channel, AgilentPNA835x.NADataFormat.naDataFormat_Phase)
 
                     m_DeltaPhase = Math.Abs(m_BeginningPhaseOffset - m_CurrentPhase)
                     ' Once the phase has moved more than 90 degrees, go back to the last offset
@@ -370,7 +370,7 @@ Friend Class tstAbsoluteGroupDelay
                         NextState = enumAGDState.eStg1_SetModFreq
                     End If
                 Case (NextState = enumAGDState.eStg1_CalcAGD)
-                    m_CurrentPhase = m_oPNA.GetMean(m_PNA_Channel, AgilentPNA835x.NADataFormat.PHASE)
+                    m_CurrentPhase = m_oPNA.GetMean(m_PNA_Channel, AgilentPNA835x.NADataFormat.naDataFormat_Phase)
 
                     m_DeltaPhase = m_BeginningPhaseOffset - m_CurrentPhase
                     ' Slope is in degrees per Hz, and dividing by 360 gives seconds. Example: 36
@@ -384,13 +384,13 @@ Friend Class tstAbsoluteGroupDelay
                     StoreState = enumAGDState.eStg2_GetInitialPhase
                     NextState = enumAGDState.eAvgGrp_TakeSweep
                 Case (NextState = enumAGDState.eStg2_GetInitialPhase)
-                    m_InitialPhase = m_oPNA.GetMean(m_PNA_Channel, AgilentPNA835x.NADataFormat.PHASE)
+                    m_InitialPhase = m_oPNA.GetMean(m_PNA_Channel, AgilentPNA835x.NADataFormat.naDataFormat_Phase)
                     m_InitialPhaseOffset = m_InitialPhase - 45.0#
                     m_oPNA.SetPhaseOffset(m_PNA_Channel, CSng(m_InitialPhaseOffset))
                     StoreState = enumAGDState.eStg2_GetBeginningPhaseOffset
                     NextState = enumAGDState.eAvgGrp_TakeSweep
                 Case (NextState = enumAGDState.eStg2_GetBeginningPhaseOffset)
-                    m_BeginningPhaseOffset = m_oPNA.GetMean(m_PNA_Channel, AgilentPNA835x.NADataFormat.PHASE)
+                    m_BeginningPhaseOffset = m_oPNA.GetMean(m_PNA_Channel, AgilentPNA835x.NADataFormat.naDataFormat_Phase)
                     m_LoopCnt = 0
                     m_CurrentTotalNumCycles = 0
                     m_CurrentPhase = 0.0#
@@ -433,7 +433,7 @@ Friend Class tstAbsoluteGroupDelay
                     NextState = enumAGDState.eAvgGrp_TakeSweep
                 Case (NextState = enumAGDState.eStg2_LoopGetCurrentPhase)
 
-                    m_CurrentPhase = m_oPNA.GetMean(m_PNA_Channel, AgilentPNA835x.NADataFormat.PHASE)
+                    m_CurrentPhase = m_oPNA.GetMean(m_PNA_Channel, AgilentPNA835x.NADataFormat.naDataFormat_Phase)
                     m_DeltaPhase = Math.Abs(m_BeginningPhaseOffset - m_CurrentPhase)
                     ' The slope is refined from the whole cycles counted so far plus the residual
                     ' phase, so each step expects less than one extra cycle beyond the prediction.
@@ -442,7 +442,7 @@ Friend Class tstAbsoluteGroupDelay
                     m_LoopCnt = m_LoopCnt + 1
                     NextState = enumAGDState.eStg2_LoopSetModFreq
                 Case (NextState = enumAGDState.eStg2_GetEndPhase)
-                    m_EndPhase = m_oPNA.GetMean(m_PNA_Channel, AgilentPNA835x.NADataFormat.PHASE)
+                    m_EndPhase = m_oPNA.GetMean(m_PNA_Channel, AgilentPNA835x.NADataFormat.naDataFormat_Phase)
                     ' The end phase is folded into the offset so that the final reading carries
                     ' only the residual part of the last cycle.
                     m_oPNA.SetPhaseOffset(m_PNA_Channel, CSng(m_EndPhase + m_InitialPhaseOffset))
@@ -450,7 +450,7 @@ Friend Class tstAbsoluteGroupDelay
                     NextState = enumAGDState.eAvgGrp_TakeSweep
                 Case (NextState = enumAGDState.eStg2_CalcAGD)
 
-                    m_CurrentPhase = m_oPNA.GetMean(m_PNA_Channel, AgilentPNA835x.NADataFormat.PHASE)
+                    m_CurrentPhase = m_oPNA.GetMean(m_PNA_Channel, AgilentPNA835x.NADataFormat.naDataFormat_Phase)
                     m_DeltaPhase = Math.Abs(m_BeginningPhaseOffset - m_CurrentPhase - m_EndPhase)
                     ' Example: 50 cycles with a 90 degree residual at a 100 MHz offset gives
                     ' (18000 + 90) / 1e8 = 1.809e-4 deg/Hz, which is 5.025e-7 s.

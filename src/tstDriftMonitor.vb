@@ -214,7 +214,7 @@ Friend Class tstDriftMonitor : Inherits tstObject
 
         Try
             'Get Frequency Offset on Data_P1
-            Dim rPhase As Double = m_oPNA.GetMean(m_PNA_Data_P1, AgilentPNA835x.NADataFormat.ePHASE)
+            Dim rPhase As Double = m_oPNA.GetMean(m_PNA_Data_P1, AgilentPNA835x.NADataFormat.naDataFormat_Phase)
             ' The total lives in a Static local, so it persists across Run calls for this instance
             ' and is never reset. Each sweep adds its own drift, and the display shows the running
             ' sum in picoseconds.
@@ -233,12 +233,12 @@ Friend Class tstDriftMonitor : Inherits tstObject
             m_oPNA.SetPhaseOffset(m_PNA_Data_P1, rCurrentPhase)
 
             'Get Power on Data_P1
-            NewData_P1.PowerMonitor.dData = (m_oPNA.GetMean(m_PNA_Data_P1, AgilentPNA835x.NADataFormat.eLOGMAG) / 2)
+            NewData_P1.PowerMonitor.dData = (m_oPNA.GetMean(m_PNA_Data_P1, AgilentPNA835x.NADataFormat.naDataFormat_LogMag) / 2)
             NewData_P1.PowerMonitor.bValid = True
 
 
             'Get Frequency Offset on Data_P2
-            rPhase = m_oPNA.GetMean(m_PNA_Data_P2, AgilentPNA835x.NADataFormat.ePHASE)
+            rPhase = m_oPNA.GetMean(m_PNA_Data_P2, AgilentPNA835x.NADataFormat.naDataFormat_Phase)
             pia += (rPhase * m_PhiToTau)  'Accumulate Peak-to-Peak
             NewData_P2.DriftMonitor.dData = pia * (10 ^ 12)
             NewData_P2.DriftMonitor.bValid = True
@@ -251,7 +251,7 @@ Friend Class tstDriftMonitor : Inherits tstObject
             m_oPNA.SetPhaseOffset(m_PNA_Data_P2, rCurrentPhase_P2)
 
             'Get Power on Data_P2
-            NewData_P2.PowerMonitor.dData = (m_oPNA.GetMean(m_PNA_Data_P2, AgilentPNA835x.NADataFormat.eLOGMAG) / 2)
+            NewData_P2.PowerMonitor.dData = (m_oPNA.GetMean(m_PNA_Data_P2, AgilentPNA835x.NADataFormat.naDataFormat_LogMag) / 2)
             NewData_P2.PowerMonitor.bValid = True
 
         Catch ex As System.Exception
@@ -266,7 +266,7 @@ Friend Class tstDriftMonitor : Inherits tstObject
 
         ' The trigger is held while the channel is rebuilt, so no sweep runs on a half-configured
         ' setup.
-        m_oPNA.TriggerSignal = AgilentPNA835x.NATriggerSignal.eHOLD
+        m_oPNA.TriggerSignal = AgilentPNA835x.NATriggerSignal.NA_TRIGGER_HOLD
 
         'Configure channel with 1 window and fill with 2 data traces
         m_PNA_Data_P1 = m_oPNA.SetAR(m_PNA_Channel, instAg880x.enumPNAReference.eR, instAg880x.enumPNASrcPort.ePORT1, instAg880x.enumPNAWindow.eWindow1)
@@ -288,9 +288,9 @@ Friend Class tstDriftMonitor : Inherits tstObject
         m_oPNA.Channel_Events(True)
 
         'Turn measurement to free-run 
-        m_oPNA.TriggerType = AgilentPNA835x.NATriggerType.eAuto '0
+        m_oPNA.TriggerType = AgilentPNA835x.NATriggerType.naTriggerTypeGlobal '0
         ' After this, sweeps start through DoSingleSweep in the eSweepPNA step.
-        m_oPNA.TriggerSignal = AgilentPNA835x.NATriggerSignal.eSCPI '0
+        m_oPNA.TriggerSignal = AgilentPNA835x.NATriggerSignal.naTriggerInternal '0
     End Sub
 
 #Region " Properties "

@@ -315,7 +315,7 @@ Partial Friend Class tstGainStages
 
     Private Function SweepAndGetElectricalPower() As Double
         m_oPNA.DoSingleSweep(m_PNA_GainChannel, True)
-        Return m_oPNA.GetMean(m_PNA_GainMeasRef, CType(1, NADataFormat))
+        Return m_oPNA.GetMean(m_PNA_GainMeasRef, NADataFormat.naDataFormat_LogMag)
     End Function
 
     Private Function GetCurrentGainStage() As GainStages.enumGSStep

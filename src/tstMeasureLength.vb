@@ -513,8 +513,8 @@ Partial Class tstMeasureLength
                 Case enumMeasLengthState.ePreparePNA
 
                     m_oPNA.ClearAllWindows()
-                    m_oPNA.TriggerType = CType(0, AgilentPNA835x.NATriggerType)
-                    m_oPNA.TriggerSignal = CType(0, AgilentPNA835x.NATriggerSignal)
+                    m_oPNA.TriggerType = AgilentPNA835x.NATriggerType.naTriggerTypeGlobal
+                    m_oPNA.TriggerSignal = AgilentPNA835x.NATriggerSignal.naTriggerInternal
 
                     ' first display is window 1
                     ' PNA Ports instead of RF Ports
@@ -545,7 +545,7 @@ Partial Class tstMeasureLength
 
                     m_oPNA.SetIntrpolcal(1, True)
 
-                    m_oPNA.SetMode(1, CType(2, AgilentPNA835x.NADataFormat))     ' was 8590 2
+                    m_oPNA.SetMode(1, AgilentPNA835x.NADataFormat.naDataFormat_Phase)     ' was 8590 2
 
                     m_oPNA.SetAveraging(instAg880x.enumPNAChannel.eChannel1, True)
 

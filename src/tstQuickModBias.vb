@@ -401,7 +401,7 @@ Friend Class tstQuickModBias
                             m_MeasNum = m_oPNA.SetAR(m_nChannel, instAg880x.enumPNAReference.eR, instAg880x.enumPNASrcPort.ePORT1, instAg880x.enumPNAWindow.eWindow1)
                     End Select
 
-                    m_oPNA.SetMode(m_MeasNum, AgilentPNA835x.NADataFormat.NA_LOG_M)
+                    m_oPNA.SetMode(m_MeasNum, AgilentPNA835x.NADataFormat.naDataFormat_LogMag)
                     m_oPNA.SetCWTimeMode(m_nChannel)
                     m_oPNA.SetCWFrequency(m_nChannel, m_fCWFrequency)
                     m_oPNA.SetPower(m_nChannel, m_CurrentPort, m_fCWPower)
@@ -441,7 +441,7 @@ Friend Class tstQuickModBias
 
                     ElseIf m_oPNA.SweepComplete(m_nChannel) Then 'If the sweep is not complete loop back up to this state
                         bSweeping = False
-                        meanReading = m_oPNA.GetMean(m_MeasNum, AgilentPNA835x.NADataFormat.NA_LOG_M)
+                        meanReading = m_oPNA.GetMean(m_MeasNum, AgilentPNA835x.NADataFormat.naDataFormat_LogMag)
                         ' The exact comparison holds because sngDACVoltage is assigned straight
                         ' from the start voltage. A reading below -80 dB there is discarded and
                         ' the step repeated. After more than 25 such retries, the low reading is
@@ -495,7 +495,7 @@ Friend Class tstQuickModBias
 
                     ElseIf m_oPNA.SweepComplete(m_nChannel) Then 'If the sweep is not complete loop back up to this state
                         bSweeping = False
-                        meanReading = m_oPNA.GetMean(m_MeasNum, AgilentPNA835x.NADataFormat.NA_LOG_M)
+                        meanReading = m_oPNA.GetMean(m_MeasNum, AgilentPNA835x.NADataFormat.naDataFormat_LogMag)
                         aldBDAC.Add(meanReading)
                         ' The backward sweep ends after the -5.0 V reading, when the next value is
                         ' -5.1 and falls below the start.

@@ -424,8 +424,8 @@ Friend Class tstSWEPTGainPhase
                             ' is measured.
                             NewData_P1.bTimeEstimateReady = True
 
-                            m_oPNA.TriggerType = CType(0, AgilentPNA835x.NATriggerType)
-                            m_oPNA.TriggerSignal = CType(4, AgilentPNA835x.NATriggerSignal)
+                            m_oPNA.TriggerType = AgilentPNA835x.NATriggerType.naTriggerTypeGlobal
+                            m_oPNA.TriggerSignal = AgilentPNA835x.NATriggerSignal.naTriggerExternalHigh
                             ' The PNA is armed to wait for a trigger before the TLS sweep
                             ' starts, so the trigger cannot arrive before the PNA is ready.
                             m_oPNA.DoSweepOnTrigger(m_PNA_DataChannel, True) 'Waits for next trigger
@@ -899,22 +899,22 @@ Friend Class tstSWEPTGainPhase
         m_oPNA.ClearAllWindows()
 
         'Set trigger source
-        m_oPNA.TriggerType = CType(0, AgilentPNA835x.NATriggerType)
-        m_oPNA.TriggerSignal = CType(4, AgilentPNA835x.NATriggerSignal)
+        m_oPNA.TriggerType = AgilentPNA835x.NATriggerType.naTriggerTypeGlobal
+        m_oPNA.TriggerSignal = AgilentPNA835x.NATriggerSignal.naTriggerExternalHigh
 
         'Setup PNA data ports, number of points, averaging, etc...
         If m_PNA_DataPort1Enabled Then
             ' SetAR returns a measurement number that replaces the 1 set in Setup. Later reads
             ' pass this number, not the port.
             m_PNA_DataPort1 = m_oPNA.SetAR(m_PNA_DataChannel, instAg880x.enumPNAReference.eR, instAg880x.enumPNASrcPort.ePORT1, instAg880x.enumPNAWindow.eWindow1)
-            m_oPNA.SetMode(m_PNA_DataPort1, CType(2, AgilentPNA835x.NADataFormat))
+            m_oPNA.SetMode(m_PNA_DataPort1, AgilentPNA835x.NADataFormat.naDataFormat_Phase)
             m_oPNA.SetStats(m_PNA_DataPort1, True)
             m_oPNA.SetIntrpolcal(m_PNA_DataPort1, False)
 
         End If
         If m_PNA_DataPort2Enabled Then
             m_PNA_DataPort2 = m_oPNA.SetBR(m_PNA_DataChannel, instAg880x.enumPNAReference.eR, instAg880x.enumPNASrcPort.ePORT1, instAg880x.enumPNAWindow.eWindow1)
-            m_oPNA.SetMode(m_PNA_DataPort2, CType(2, AgilentPNA835x.NADataFormat))
+            m_oPNA.SetMode(m_PNA_DataPort2, AgilentPNA835x.NADataFormat.naDataFormat_Phase)
             m_oPNA.SetStats(m_PNA_DataPort2, True)
             m_oPNA.SetIntrpolcal(m_PNA_DataPort2, False)
 
@@ -934,7 +934,7 @@ Friend Class tstSWEPTGainPhase
         m_oPNA.SetAvgFactor(m_PNA_DataChannel, CShort(m_PNA_AverageFactor))
         ' The trigger signal is left at 0 for this free-running sweep; eSweep sets it back to
         ' 4 before arming.
-        m_oPNA.TriggerSignal = CType(0, AgilentPNA835x.NATriggerSignal)
+        m_oPNA.TriggerSignal = AgilentPNA835x.NATriggerSignal.naTriggerInternal
 
 
         'Send PNA single sweep command

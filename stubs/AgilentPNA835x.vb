@@ -19,38 +19,22 @@ Imports Stubs
 ''' </summary>
 Namespace AgilentPNA835x
 
-    ''' <summary>
-    ''' Formats: 1 log magnitude, 2 phase. The driver reads NA_DATA_FORMAT_MLOG as phase and
-    ''' NA_DATA_FORMAT_MLINEAR as log magnitude, so those names carry those values.
-    ''' </summary>
     Public Enum NADataFormat
         naDataFormat_LogMag = 1
         naDataFormat_Phase = 2
-        NA_DATA_FORMAT_MLINEAR = naDataFormat_LogMag
-        NA_LOG_M = naDataFormat_LogMag
-        SLOG = naDataFormat_LogMag
-        eLOGMAG = naDataFormat_LogMag
-        NA_DATA_FORMAT_MLOG = naDataFormat_Phase
-        PHASE = naDataFormat_Phase
-        ePHASE = naDataFormat_Phase
     End Enum
 
     Public Enum NATriggerType
         naTriggerTypeGlobal = 0
-        eAuto = naTriggerTypeGlobal
-        TMA = 1
+        naTriggerTypeChannel = 1
     End Enum
 
     Public Enum NATriggerSignal
         naTriggerInternal = 0
-        InternalTrigger = naTriggerInternal
-        NA_TRIGGER_IMMEDIATE = naTriggerInternal
-        eSCPI = naTriggerInternal
         naTriggerManual = 3
         naTriggerExternalHigh = 4
         NA_TRIGGER_CONTROL = 5
         NA_TRIGGER_HOLD = 6
-        eHOLD = NA_TRIGGER_HOLD
     End Enum
 
     Public Enum NAOutputVoltageMode
