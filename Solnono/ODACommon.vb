@@ -4,9 +4,7 @@ Option Explicit On
 Namespace InstrumentObjects
 
     ''' <summary>
-    ''' The enums and the status entry shared by the engine, its tests and its host. Some members
-    ''' are spelled in more than one way in the callers; each extra spelling carries the same value,
-    ''' so a value set under one name is read under the other.
+    ''' The enums and the status entry shared by the engine, its tests and its host.
     ''' </summary>
     Public Class ODACommon
 
@@ -21,17 +19,10 @@ Namespace InstrumentObjects
             ePDACalibration
         End Enum
 
-        ''' <summary>
-        ''' The laser engine raises Started, Completed and Inactive; the measurement engine tests
-        ''' eInProgress, eComplete and eAborted.
-        ''' </summary>
         Public Enum enumStatus
             eInProgress
             eComplete
             eAborted
-            Started = eInProgress
-            Completed = eComplete
-            Inactive = eAborted
         End Enum
 
         Public Enum enumHeaterCode
@@ -74,15 +65,12 @@ Namespace InstrumentObjects
         End Enum
 
         ''' <summary>
-        ''' Every mode but eSWEPT runs the stepped test. The PMD mode is named ePMD, PMD_Enable and
-        ''' eManual in the callers.
+        ''' Every mode but eSWEPT runs the stepped test.
         ''' </summary>
         Public Enum eDispersionMode
             eSTEPPED
             ePMD
             eSWEPT
-            PMD_Enable = ePMD
-            eManual = ePMD
         End Enum
 
         ''' <summary>
@@ -92,10 +80,6 @@ Namespace InstrumentObjects
             eBoth = 0
             ePort1 = 1
             ePort2 = 2
-            Port1 = ePort1
-            Port2 = ePort2
-            ePortsEnabled1 = ePort1
-            ePortsEnabled2 = ePort2
         End Enum
 
         Public Enum eTriggerType

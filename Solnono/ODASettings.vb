@@ -97,9 +97,6 @@ Namespace InstrumentObjects
         Public Enum eTLSPowerSelect
             eHigh = 0
             eLow_SSE = 1
-            eHighPower = eHigh
-            lowSSE = eLow_SSE
-            eSSEPower = eLow_SSE
         End Enum
 
         Public ReadOnly Property ValidTLSHighPower As New ODAValidRange(-60, 5, 0)

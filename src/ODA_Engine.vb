@@ -486,7 +486,7 @@ Friend Class tstGD_CD_Stepped
       ' Gain is enabled only after the inner setup has finished.
       m_EnableGain = True
       'If PMD is enabled, we will measure CD via the PMD test
-      If Not m_Normalize And m_oMeas.Settings.DispersionMode = InstrumentObjects.ODACommon.eDispersionMode.PMD_Enable Then
+      If Not m_Normalize And m_oMeas.Settings.DispersionMode = InstrumentObjects.ODACommon.eDispersionMode.ePMD Then
          m_EnablePMD = True
          m_TestName = "Stepped CD/PMD Measurement"
       End If

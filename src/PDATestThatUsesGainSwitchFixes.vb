@@ -680,7 +680,7 @@ Partial Friend Class PDATestThatUsesGainSwitchFixes
         m_TLS_StopWavelength = m_TLS_WaveLength + 0.1   '0.1 nm
 
         'Set TLS power level as high in the TLS range as possible
-        If oSettings.TLSParams.TLSPowerSelect = ODATLS.eTLSPowerSelect.eHighPower Then
+        If oSettings.TLSParams.TLSPowerSelect = ODATLS.eTLSPowerSelect.eHigh Then
             m_TLS_PowerLevel = oSettings.TLSParams.TLSHighPower
         Else
             m_TLS_PowerLevel = oSettings.TLSParams.TLSLowSSEPower

@@ -741,7 +741,7 @@ Friend Sub Engine()
                     'Tell the GUI that we are initializing.  After this function, the result
                     '  of LambdaZeroed will let the GUI know whether or not we completed.
 
-                    RaiseEvent InitializationProgress(InstrumentObjects.ODACommon.enumStatus.Started)
+                    RaiseEvent InitializationProgress(InstrumentObjects.ODACommon.enumStatus.eInProgress)
                     m_SleepInterval = 1
                     count = 0
                     NextState = eState.smInit_QueryAddress
@@ -772,12 +772,12 @@ Friend Sub Engine()
                 Case eState.smInit_DeterminePowerAndWL
                     Init_DeterminePowerAndWL()
                     'this should display TLS as ready, and we should start Idle monitoring
-                    RaiseEvent InitializationProgress(InstrumentObjects.ODACommon.enumStatus.Completed)
+                    RaiseEvent InitializationProgress(InstrumentObjects.ODACommon.enumStatus.eComplete)
                     NextState = eState.smCheckLZP
 
                 Case eState.smAutoLZ
                     If LZ_Initiate() = True Then   '  Lambdazero Initiated successfully
-                        RaiseEvent LambdaZeroProgress(InstrumentObjects.ODACommon.enumStatus.Started)
+                        RaiseEvent LambdaZeroProgress(InstrumentObjects.ODACommon.enumStatus.eInProgress)
                         ' Waits 2 s before the first completion poll.
                         m_SleepInterval = 2000                      '  let the instrument run for a few seconds---give it a chance.
                         NextState = eState.smWaitLZ
@@ -788,7 +788,7 @@ Friend Sub Engine()
                 Case eState.smWaitLZ
 
                     If LZ_WaitComplete() = True Then
-                        RaiseEvent LambdaZeroProgress(InstrumentObjects.ODACommon.enumStatus.Completed)
+                        RaiseEvent LambdaZeroProgress(InstrumentObjects.ODACommon.enumStatus.eComplete)
 
                         m_SleepInterval = 100
                         ' The window is checked again about 1 s after a lambda zero. After a
@@ -889,7 +889,7 @@ Friend Sub Engine()
                 RaiseEvent NewError(System.Diagnostics.EventLogEntryType.Error, OdaEx.Number, OdaEx.Message)
                 'EVENTLOG 2 been logged
                 'Raise Event to inform client programs that "TLS Engine is deactivated"
-                RaiseEvent InitializationProgress(InstrumentObjects.ODACommon.enumStatus.Inactive)
+                RaiseEvent InitializationProgress(InstrumentObjects.ODACommon.enumStatus.eAborted)
                 ' 1002 is the only error that stops the engine. With m_Enabled False, the loop
                 ' ends after this pass.
                 Me.m_Enabled = False

@@ -204,9 +204,9 @@ Partial Friend Class tstGainStages
         m_Port1Enabled = False
         m_Port2Enabled = False
         Select Case m_oNorm.MeasSettingsCopy.PortMode
-            Case ePortsEnabled.Port1
+            Case ePortsEnabled.ePort1
                 m_Port1Enabled = True
-            Case ePortsEnabled.Port2
+            Case ePortsEnabled.ePort2
                 m_Port2Enabled = True
             Case Else
                 m_Port1Enabled = True

@@ -194,10 +194,10 @@ Friend Class tstPDA
 		' Port mode 1 or 2 enables only that port. Any other mode enables both. Flags are only
 		' ever set here and never cleared.
 		Select Case m_oNorm.MeasSettingsCopy.PortMode
-			Case InstrumentObjects.ODACommon.ePortsEnabled.ePortsEnabled1
+			Case InstrumentObjects.ODACommon.ePortsEnabled.ePort1
 				m_Port1Enabled = True
 				m_oNorm.Results.Port1.PDA.Enabled = m_Port1Enabled
-			Case InstrumentObjects.ODACommon.ePortsEnabled.ePortsEnabled2
+			Case InstrumentObjects.ODACommon.ePortsEnabled.ePort2
 				m_Port2Enabled = True
 				m_oNorm.Results.Port2.PDA.Enabled = m_Port2Enabled
 			Case Else

@@ -620,14 +620,14 @@ Friend Class tstQuickModBias
         ' the live settings, for whichever path is selected. For any other path, only m_fTLSpower
         ' changes.
         Select Case m_oNorm.MeasSettingsCopy.TLSParams.TLSPowerSelect
-            Case InstrumentObjects.ODATLS.eTLSPowerSelect.eHighPower
+            Case InstrumentObjects.ODATLS.eTLSPowerSelect.eHigh
                 m_oNorm.MeasSettingsCopy.TLSParams.ValidTLSHighPower.LimitMax = m_fTLSpower
                 m_oNorm.MeasSettingsCopy.TLSParams.TLSHighPower = m_fTLSpower
 
                 m_oMeas.Settings.TLSParams.ValidTLSHighPower.LimitMax = m_fTLSpower
                 m_oMeas.Settings.TLSParams.TLSHighPower = m_fTLSpower
 
-            Case InstrumentObjects.ODATLS.eTLSPowerSelect.eSSEPower
+            Case InstrumentObjects.ODATLS.eTLSPowerSelect.eLow_SSE
                 m_oNorm.MeasSettingsCopy.TLSParams.ValidTLSLowSSEPower.LimitMax = m_fTLSpower
                 m_oNorm.MeasSettingsCopy.TLSParams.TLSLowSSEPower = m_fTLSpower
 

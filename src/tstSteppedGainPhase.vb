@@ -341,8 +341,8 @@ Partial Friend Class tstSteppedGainPhase
 
         m_EnableGain = True
         m_EnablePhase = True
-        ' PMD and PDL are produced only in manual dispersion mode.
-        If m_oMeas.Settings.DispersionMode = ODACommon.eDispersionMode.eManual Then
+        ' PMD and PDL are produced only in PMD dispersion mode.
+        If m_oMeas.Settings.DispersionMode = ODACommon.eDispersionMode.ePMD Then
             m_EnablePMD = True
         End If
 

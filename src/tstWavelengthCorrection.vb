@@ -119,7 +119,7 @@ Partial Friend Class tstWavelengthCorrection
         m_TLS_WaveLength = m_TLS_WaveLength_Start
 
         Dim oMeasSettings As InstrumentObjects.ODASettings = m_oMeas.Settings
-        If (oMeasSettings.TLSParams.TLSPowerSelect = InstrumentObjects.ODATLS.eTLSPowerSelect.lowSSE) Then
+        If (oMeasSettings.TLSParams.TLSPowerSelect = InstrumentObjects.ODATLS.eTLSPowerSelect.eLow_SSE) Then
             m_TLSPowerSelect = instAg816x.eOutputPath.eLowSSE
             m_TLS_PowerLevel = oMeasSettings.TLSParams.TLSLowSSEPower
         Else
