@@ -1,7 +1,7 @@
 Option Strict On
 Option Explicit On
 
-Imports VBA.Interaction, System.Math
+Imports Microsoft.VisualBasic.Interaction, System.Math
 
 Friend Module MLL_Interpolation
 

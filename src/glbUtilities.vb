@@ -1,7 +1,7 @@
 Option Strict On
 Option Explicit On
 
-Imports VBA.Interaction
+Imports Microsoft.VisualBasic.Interaction
 
 Friend Module glbUtilities
     '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++

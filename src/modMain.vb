@@ -1,6 +1,6 @@
 Option Explicit On
 
-Imports VBA.Interaction
+Imports Microsoft.VisualBasic.Interaction
 
 Friend Module modMain
 
