@@ -329,7 +329,7 @@ Public Class MeasurementEngine
         End Try
     End Sub
 
-    Private Sub oTLSEngine_LambdaZeroProbility(ByVal dTimeRemaining As Double, ByVal eProbability As enumTLSSettlingProbability) Handles oTLSEngine.LambdaZeroProbability
+    Private Sub oTLSEngine_LambdaZeroProbability(ByVal dTimeRemaining As Double, ByVal eProbability As enumTLSSettlingProbability) Handles oTLSEngine.LambdaZeroProbability
         Try
             RaiseEvent LambdaZeroProbability(dTimeRemaining, eProbability)
         Catch ex As ThreadAbortException

@@ -54,7 +54,7 @@ Friend Module glbUtilities
         ' 101.25 gives position 2.5, halfway between elements 2 and 3. If the position falls in
         ' the final interval and the last element is NaN, the element before it is returned.
         Dim iBeforePtr As Integer
-        Dim diAfterPtr As Integer
+        Dim iAfterPtr As Integer
         Dim dAxis1Before As Double
         Dim dAxis1After As Double
         Dim dAxis1PointerReal As Double
@@ -92,18 +92,18 @@ Friend Module glbUtilities
         ' The position was rounded to 10 decimals, so near-integer positions already returned
         ' their element directly. Here iBeforePtr is the whole part and the fraction weights the
         ' next element.
-        diAfterPtr = iBeforePtr + 1
+        iAfterPtr = iBeforePtr + 1
 
         dAxis1Before = dAxis1Start + (dAxis1StepSize * iBeforePtr)
-        dAxis1After = dAxis1Start + (dAxis1StepSize * diAfterPtr)
+        dAxis1After = dAxis1Start + (dAxis1StepSize * iAfterPtr)
 
         'If we get here, we're just interpolating between the bordering element.
-        If iBeforePtr > aAxis1.GetUpperBound(0) Or diAfterPtr > aAxis1.GetUpperBound(0) Then
+        If iBeforePtr > aAxis1.GetUpperBound(0) Or iAfterPtr > aAxis1.GetUpperBound(0) Then
             ' Positions past the last index, possible when dAxis1Stop reaches beyond the data,
             ' return the last element.
             Return aAxis1(aAxis1.GetUpperBound(0))
         Else
-            Return aAxis1(iBeforePtr) + ((aAxis1(diAfterPtr) - aAxis1(iBeforePtr)) * (dAxis1PointerReal Mod 1))
+            Return aAxis1(iBeforePtr) + ((aAxis1(iAfterPtr) - aAxis1(iBeforePtr)) * (dAxis1PointerReal Mod 1))
         End If
 
     End Function

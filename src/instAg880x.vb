@@ -1526,16 +1526,15 @@ Friend Class instAg880x
 	''' </summary>
 	Private Sub OnChannelEvent(ByVal eventID As Object, ByVal channelNumber As Object) Handles m_oIODriver.OnChannelEvent
 		Dim id As Integer
-		Dim hr As Integer
+		Dim iChannel As Integer
 
 		id = CType(eventID, Integer)
-		hr = CType(channelNumber, Integer)
+		iChannel = CType(channelNumber, Integer)
 		If id = NAEventID.NA_EVENT_MEAS_TRIGGER_ACTIVE Then
-			m_OPC_Channel(hr).bOPC = True
+			m_OPC_Channel(iChannel).bOPC = True
 		ElseIf id = NAEventID.NA_EVENT_MEAS_SWEEP_DONE Then
-			m_OPC_Channel(hr).bOPC = True
+			m_OPC_Channel(iChannel).bOPC = True
 		ElseIf id = NAEventID.NA_EVENT_MEAS_TRIGGER_ABORTED Then
-			hr = CType(channelNumber, Integer)
 			Console.WriteLine(Now.ToString & " - PNA Trigger Aborted!")
 		Else
 			Console.WriteLine("Unhandled PNA channel event - " & id.ToString & ": " & m_oIODriver.MessageText(id))

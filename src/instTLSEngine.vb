@@ -248,28 +248,28 @@ Friend Class instTLSEngine
             End If
 
             If m_TLSEnabled Then
-                Dim d86038x As Double, i As Integer
-                d86038x = Now.ToOADate() * 86400
+                Dim dStartTime As Double, i As Integer
+                dStartTime = Now.ToOADate() * 86400
 
                 'Turn on all TLS's
-                Dim t As instAg816x
+                Dim oTLS As instAg816x
 
                 ' Only unit 0 is switched; a second unit in ar816x keeps its output state.
-                t = DirectCast(Me.ar816x(0), instAg816x)
-                If t.Detected Then
+                oTLS = Me.ar816x(0)
+                If oTLS.Detected Then
 
                     ' Retries the acquire every 5 ms for up to 5 s. When turning off, each failed
                     ' try also calls ThreadProtection with ePreset.
-                    Do Until t.ThreadProtection(Me.GetType.Name, instAg816x.eThreadProtection.eAcquire)
+                    Do Until oTLS.ThreadProtection(Me.GetType.Name, instAg816x.eThreadProtection.eAcquire)
                         Threading.Thread.Sleep(5)
 
                         If bOn = False Then
-                            t.ThreadProtection(Me.GetType.Name, instAg816x.eThreadProtection.ePreset)
+                            oTLS.ThreadProtection(Me.GetType.Name, instAg816x.eThreadProtection.ePreset)
                         End If
 
                         ' OADate counts days, so multiplying by 86400 gives seconds. A difference
                         ' above 5 means 5 seconds since entry.
-                        If (Now.ToOADate() * 86400) - d86038x > 5 Then
+                        If (Now.ToOADate() * 86400) - dStartTime > 5 Then
                             Throw New ODA_VISAException(1004, "Unable to " & sAction & " TLS output!")
                         End If
 
@@ -279,21 +279,21 @@ Friend Class instTLSEngine
                         Try
                             ' A failure to clear status is ignored so that the output change is
                             ' still tried.
-                            t.CLS(False)
+                            oTLS.CLS(False)
                         Catch
                         End Try
                         ' The sweep is stopped before the output is changed.
-                        t.SetSweepState("0")
-                        t.OutputState = bOn
+                        oTLS.SetSweepState("0")
+                        oTLS.OutputState = bOn
                     Catch ex As Exception
                         ' A failure releases the unit and is reported as 1004.
-                        t.ThreadProtection(Me.GetType.Name, instAg816x.eThreadProtection.eRelease)
+                        oTLS.ThreadProtection(Me.GetType.Name, instAg816x.eThreadProtection.eRelease)
                         Throw New ODA_VISAException(1004, "Unable to " & sAction & " TLS output!")
 
                     End Try
-                    t.ThreadProtection(Me.GetType.Name, instAg816x.eThreadProtection.eRelease)
+                    oTLS.ThreadProtection(Me.GetType.Name, instAg816x.eThreadProtection.eRelease)
                 End If
-                t = Nothing
+                oTLS = Nothing
             End If
         Finally
             System.Threading.Monitor.Exit(GetType(instTLSEngine))
@@ -309,7 +309,6 @@ Friend Class instTLSEngine
 #Region " Init_Preset "
     Private Function Init_Preset() As Boolean
 
-        Dim d86038x As Double
         Dim i As Integer
         Dim t As Integer
 
@@ -425,43 +424,43 @@ Friend Class instTLSEngine
 #Region " Init_Verify Model "
     Private Sub Init_VerifyModel()
 
-        Dim s1(2) As String
-        Dim b1 As Boolean
-        Dim s8163XVersion As Double = 3.03
-        Dim s2(7) As String
-        Dim b2 As Boolean
-        Dim s8163XModule As Double = 3
+        Dim sSupportedMainFrames(2) As String
+        Dim bMainFrameOK As Boolean
+        Dim dMainFrameFirmware As Double = 3.03
+        Dim sSupportedModules(7) As String
+        Dim bModuleOK As Boolean
+        Dim dModuleFirmware As Double = 3
         Dim Buffer As String
 
         Dim i As Integer
 
-        s1(0) = "HP8164A"
-        s1(1) = "8164B"
-        s1(2) = "8164" 'This is to handle the case when we have trouble reading the model #
+        sSupportedMainFrames(0) = "HP8164A"
+        sSupportedMainFrames(1) = "8164B"
+        sSupportedMainFrames(2) = "8164" 'This is to handle the case when we have trouble reading the model #
 
         'add to the above when the latest models come out.
-        s2(0) = "HP81640A"
-        s2(1) = "81640"
-        s2(2) = "81640B"
-        s2(3) = "81680A"
-        s2(4) = "81680B"
-        s2(5) = "81480A"
-        s2(6) = "81480B"
-        s2(7) = "81600"
+        sSupportedModules(0) = "HP81640A"
+        sSupportedModules(1) = "81640"
+        sSupportedModules(2) = "81640B"
+        sSupportedModules(3) = "81680A"
+        sSupportedModules(4) = "81680B"
+        sSupportedModules(5) = "81480A"
+        sSupportedModules(6) = "81480B"
+        sSupportedModules(7) = "81600"
 
         Try
             If m_TLSEnabled Then
                 For i = 0 To Me.ar816x.GetUpperBound(0)
                     If ar816x(i).Detected Then
                         '  The first module assumes the version of the Mainframe for simplification of controlling the instrument (by design)
-                        b1 = ar816x(i).VerifyMainFrameIDN(s1, s8163XVersion, Buffer)
-                        If b1 Then
+                        bMainFrameOK = ar816x(i).VerifyMainFrameIDN(sSupportedMainFrames, dMainFrameFirmware, Buffer)
+                        If bMainFrameOK Then
                             ' The module check runs only when the mainframe check passed. Buffer
                             ' is passed to both checks and is used as the error text below.
-                            b2 = ar816x(i).VerifyModuleIDN(s2, s8163XModule, Buffer)
+                            bModuleOK = ar816x(i).VerifyModuleIDN(sSupportedModules, dModuleFirmware, Buffer)
                         End If
 
-                        If (b1 And b2) = False Then
+                        If (bMainFrameOK And bModuleOK) = False Then
                             ' A unit that fails is marked as not detected, so later states skip
                             ' it. The error is raised as an event, not thrown, so initialization
                             ' goes on.
@@ -490,19 +489,19 @@ Friend Class instTLSEngine
         Dim d_MaxPower As Double, d_MinPower As Double, dLowWL As Double, dHighWL As Double
 
         Try
-            Dim t As instAg816x
-            t = DirectCast(Me.ar816x(0), instAg816x)
-            If t.Detected Then
+            Dim oTLS As instAg816x
+            oTLS = Me.ar816x(0)
+            If oTLS.Detected Then
                 ' Only unit 0 is handled. The lubrication cycle below needs the wavelength range
                 ' read here, so this call must come first.
-                t.GetSweepMaxPowerAndWavelengths(40, d_MaxPower, d_MinPower, dLowWL, dHighWL)
-                t.Display = False
+                oTLS.GetSweepMaxPowerAndWavelengths(40, d_MaxPower, d_MinPower, dLowWL, dHighWL)
+                oTLS.Display = False
                 ' The output is switched off before the lubrication cycle runs.
-                t.OutputState = False 'Turn OFF LASER
-                t.DoLubricationCycle(dLowWL, dHighWL)
+                oTLS.OutputState = False 'Turn OFF LASER
+                oTLS.DoLubricationCycle(dLowWL, dHighWL)
 
             End If
-            t = Nothing
+            oTLS = Nothing
         Catch OdaVisaErr As ODA_VISAException
             Throw OdaVisaErr
 
@@ -650,14 +649,14 @@ Friend Class instTLSEngine
                 'Loop through all available TLS units to see if we have
                 '  a window break that requires a Lambda Zero.  Basically,
                 '  we are going to Lambda Zero all if one breaks.
-                Dim t As instAg816x
+                Dim oTLS As instAg816x
                 ' Only unit 0 is read, and its window decides for every unit.
-                t = DirectCast(Me.ar816x(0), instAg816x)
-                If t.Detected Then
+                oTLS = Me.ar816x(0)
+                If oTLS.Detected Then
 
-                    If t.ThreadProtection(Me.GetType.Name, instAg816x.eThreadProtection.eAcquire) = True Then
+                    If oTLS.ThreadProtection(Me.GetType.Name, instAg816x.eThreadProtection.eAcquire) = True Then
                         bProtected = True
-                        t.LZ_GetInfo(d_LZ_TimeRemaining, d_LZ_Window)
+                        oTLS.LZ_GetInfo(d_LZ_TimeRemaining, d_LZ_Window)
                         ' Converts seconds to minutes. 1830 s gives 30.5, which Math.Round (round
                         ' half to even) turns into "30". The value passed on is whole minutes.
                         d_LZ_TimeRemaining = d_LZ_TimeRemaining / 60 'SCPS reports time remaining in seconds
@@ -670,11 +669,11 @@ Friend Class instTLSEngine
                         If d_LZ_Window < 0.1 Then LZ_CheckWindow = True  'The laser has broken the set window and should be re-zero'd.
                         m_LZ_Window = Buffer.TrimEnd(CChar(vbTab))
                         m_LZ_TimeRemaining = sLZ.TrimEnd(CChar(vbTab))
-                        t.ThreadProtection(Me.GetType.Name, instAg816x.eThreadProtection.eRelease)
+                        oTLS.ThreadProtection(Me.GetType.Name, instAg816x.eThreadProtection.eRelease)
                         bProtected = False
                     End If
                 End If
-                t = Nothing
+                oTLS = Nothing
             Else
                 ' With TLS disabled, the window check always reports 0.99 and no lambda zero.
                 ' Engine then rates the "120" as OK.

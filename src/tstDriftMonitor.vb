@@ -207,9 +207,9 @@ Friend Class tstDriftMonitor : Inherits tstObject
         End Try
     End Sub
     Private Sub GetGainAndPhase(ByRef NewData_P1 As structUpdateData, ByRef NewData_P2 As structUpdateData)
-        Static pix As Double
+        Static rAccumulatedDrift As Double
         Static rCurrentPhase As Double
-        Static pia As Double
+        Static rAccumulatedDrift_P2 As Double
         Static rCurrentPhase_P2 As Double
 
         Try
@@ -218,8 +218,8 @@ Friend Class tstDriftMonitor : Inherits tstObject
             ' The total lives in a Static local, so it persists across Run calls for this instance
             ' and is never reset. Each sweep adds its own drift, and the display shows the running
             ' sum in picoseconds.
-            pix += (rPhase * m_PhiToTau)  'Accumulate Peak-to-Peak
-            NewData_P1.DriftMonitor.dData = pix * (10 ^ 12)
+            rAccumulatedDrift += (rPhase * m_PhiToTau)  'Accumulate Peak-to-Peak
+            NewData_P1.DriftMonitor.dData = rAccumulatedDrift * (10 ^ 12)
             NewData_P1.DriftMonitor.bValid = True
 
             'Get the current phase and update the accumulated phase offset
@@ -239,8 +239,8 @@ Friend Class tstDriftMonitor : Inherits tstObject
 
             'Get Frequency Offset on Data_P2
             rPhase = m_oPNA.GetMean(m_PNA_Data_P2, AgilentPNA835x.NADataFormat.naDataFormat_Phase)
-            pia += (rPhase * m_PhiToTau)  'Accumulate Peak-to-Peak
-            NewData_P2.DriftMonitor.dData = pia * (10 ^ 12)
+            rAccumulatedDrift_P2 += (rPhase * m_PhiToTau)  'Accumulate Peak-to-Peak
+            NewData_P2.DriftMonitor.dData = rAccumulatedDrift_P2 * (10 ^ 12)
             NewData_P2.DriftMonitor.bValid = True
 
             'Get the current phase and update the accumulated phase offset

@@ -270,8 +270,7 @@ Partial Friend Class tstWavelengthCorrection
                         ' the stored offset.
                         If sm_WLCounts > 20 Then
 
-                            Dim shortUnblock As New ODA_ConnectionException(UN_ERROR, "The Wavemeter is unable to get a stable reading from the TLS Low SSE or there is no signal present.", ODA_ConnectionException.enumCEType.NoSignalDetected)
-                            Throw shortUnblock
+                            Throw New ODA_ConnectionException(UN_ERROR, "The Wavemeter is unable to get a stable reading from the TLS Low SSE or there is no signal present.", ODA_ConnectionException.enumCEType.NoSignalDetected)
 
                         End If
                     End If
