@@ -1461,8 +1461,8 @@ Public Class MeasurementEngine
                 Exit Sub
             End If
 
-            orefMeasurement.Settings.XAxisParams.ValidXAxisStartStop.LimitMax = CDbl(oTLSEngine.ar816x(0).Max_Wavelength)
-            orefMeasurement.Settings.XAxisParams.ValidXAxisStartStop.LimitMin = CDbl(oTLSEngine.ar816x(0).Min_Wavelength)
+            orefMeasurement.Settings.XAxisParams.ValidXAxisStartStop.LimitMax = oTLSEngine.ar816x(0).Max_Wavelength
+            orefMeasurement.Settings.XAxisParams.ValidXAxisStartStop.LimitMin = oTLSEngine.ar816x(0).Min_Wavelength
 
             orefMeasurement.Settings.TLSParams.ValidTLSHighPower.LimitMin = -60
             orefMeasurement.Settings.TLSParams.ValidTLSHighPower.LimitMax = 5
@@ -1473,24 +1473,24 @@ Public Class MeasurementEngine
             '  wavelength, oftentimes this can be out of range after switching TLS's.  I've added a Try/Catch
             'in the Set block of ODAStart_WL, so it will just blank out the value and move along.
             Try
-                If orefMeasurement.Settings.XAxisParams.XAxisStop > CDbl(oTLSEngine.ar816x(0).Max_Wavelength) Or orefMeasurement.Settings.XAxisParams.XAxisStop < CDbl(oTLSEngine.ar816x(0).Min_Wavelength) Then
-                    orefMeasurement.Settings.XAxisParams.XAxisStop = CDbl(oTLSEngine.ar816x(0).Max_Wavelength)
+                If orefMeasurement.Settings.XAxisParams.XAxisStop > oTLSEngine.ar816x(0).Max_Wavelength Or orefMeasurement.Settings.XAxisParams.XAxisStop < oTLSEngine.ar816x(0).Min_Wavelength Then
+                    orefMeasurement.Settings.XAxisParams.XAxisStop = oTLSEngine.ar816x(0).Max_Wavelength
                 End If
             Catch ex As ODAValidationException
                 Console.WriteLine("Changing Stop Wavelength affected other parameters")
             End Try
 
             Try
-                If orefMeasurement.Settings.XAxisParams.XAxisStart > CDbl(oTLSEngine.ar816x(0).Max_Wavelength) Or orefMeasurement.Settings.XAxisParams.XAxisStart < CDbl(oTLSEngine.ar816x(0).Min_Wavelength) Then
-                    orefMeasurement.Settings.XAxisParams.XAxisStart = CDbl(oTLSEngine.ar816x(0).Min_Wavelength)
+                If orefMeasurement.Settings.XAxisParams.XAxisStart > oTLSEngine.ar816x(0).Max_Wavelength Or orefMeasurement.Settings.XAxisParams.XAxisStart < oTLSEngine.ar816x(0).Min_Wavelength Then
+                    orefMeasurement.Settings.XAxisParams.XAxisStart = oTLSEngine.ar816x(0).Min_Wavelength
                 End If
             Catch ex As ODAValidationException
                 Console.WriteLine("Changing Start Wavelength affected other parameters")
             End Try
 
             If Not IsNothing(Me.orefNormalization.MeasSettingsCopy.XAxisParams.XAxisStop) Then
-                Me.orefNormalization.MeasSettingsCopy.XAxisParams.ValidXAxisStartStop.LimitMax = CDbl(oTLSEngine.ar816x(0).Max_Wavelength)
-                Me.orefNormalization.MeasSettingsCopy.XAxisParams.ValidXAxisStartStop.LimitMin = CDbl(oTLSEngine.ar816x(0).Min_Wavelength)
+                Me.orefNormalization.MeasSettingsCopy.XAxisParams.ValidXAxisStartStop.LimitMax = oTLSEngine.ar816x(0).Max_Wavelength
+                Me.orefNormalization.MeasSettingsCopy.XAxisParams.ValidXAxisStartStop.LimitMin = oTLSEngine.ar816x(0).Min_Wavelength
 
                 Me.orefNormalization.CustomNormalizationRange = False
                 Try

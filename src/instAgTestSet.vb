@@ -537,7 +537,7 @@ Friend Class instAgTestSet
             dMax = 0
         End If
 
-        Return CType(dMax, Object) - CType(dMin, Object)
+        Return dMax - dMin
 
     End Function
 
@@ -1063,7 +1063,7 @@ Friend Class instAgTestSet
                                     If m_iaHeaterPowers.Count >= 4 Then
                                         m_iaHeaterPowers.RemoveAt(0)
                                     End If
-                                    m_iaHeaterPowers.Add(CType(dTempHeaterPower, Object))
+                                    m_iaHeaterPowers.Add(dTempHeaterPower)
                                     TempTimeSpan = Now.Subtract(m_StartTime)
                                     If TempTimeSpan.TotalSeconds > m_HoldTime.TotalSeconds Then
                                         HeaterCode = ODACommon.enumHeaterCode.OnTarget
@@ -1207,7 +1207,7 @@ Friend Class instAgTestSet
                                     If m_iaHeaterPowers.Count >= 4 Then
                                         m_iaHeaterPowers.RemoveAt(0)
                                     End If
-                                    m_iaHeaterPowers.Add(CType(dTempHeaterPower, Object))
+                                    m_iaHeaterPowers.Add(dTempHeaterPower)
                                     If dTempHeaterPower >= m_ADC_Limit_High Then
                                         HeaterCode = ODACommon.enumHeaterCode.SlightlyHigh
                                     ElseIf dTempHeaterPower <= m_ADC_Limit_Low Then
