@@ -352,25 +352,8 @@ Public Class MeasurementEngine
 
             NextState = enumMeasurementState.eInit
             m_InitializationInProgress = True
-            'Create the thread.  Pass a the name of the procedure that is to be 
-            'run as a background process to the constructor...
-            MeasThread = New Thread(AddressOf Engine)
-
-            With MeasThread
-                'Assign an optional Thread name...
-                .Name = "Measurement Engine"
-                'Give the thread a bit of a break without jacking 
-                'up everyone elses priority at the same time...
-                .Priority = ThreadPriority.BelowNormal
-                'When this is False, it becomes a foreground thread and will prevent the app from 
-                'terminating when the application's Main() procedure terminates. This will also 
-                'prevent the GUI from closing until the thread is finished!
-                .IsBackground = True
-            End With
-
             EnableThread = True
-            'Start the thread.
-            MeasThread.Start()
+            StartEngineThread()
 
             Dim strConfigPath As String = Application.StartupPath.ToUpper
             strConfigPath &= "\CONFIG\"
@@ -964,6 +947,29 @@ Public Class MeasurementEngine
         End Try
     End Sub
     ''' <summary>
+    ''' Creates the engine thread and starts it; the constructor and Preset both start it here.
+    ''' </summary>
+    Private Sub StartEngineThread()
+        'Create the thread.  Pass a the name of the procedure that is to be 
+        'run as a background process to the constructor...
+        MeasThread = New Thread(AddressOf Engine)
+
+        With MeasThread
+            'Assign an optional Thread name...
+            .Name = "Measurement Engine"
+            'Give the thread a bit of a break without jacking 
+            'up everyone elses priority at the same time...
+            .Priority = ThreadPriority.BelowNormal
+            'When this is False, it becomes a foreground thread and will prevent the app from 
+            'terminating when the application's Main() procedure terminates. This will also 
+            'prevent the GUI from closing until the thread is finished!
+            .IsBackground = True
+        End With
+
+        'Start the thread.
+        MeasThread.Start()
+    End Sub
+    ''' <summary>
     ''' The engine is set to idle and its thread suspended while the drivers are torn down, then
     ''' resumed and sent to eInit. A thread that an abort during initialization ended is started
     ''' again instead. m_Preset then keeps the engine in the initialization sequence until it
@@ -982,11 +988,7 @@ Public Class MeasurementEngine
                     MeasThread.Resume()
                 Else
                     CleanUpDrivers()
-                    MeasThread = New Thread(AddressOf Engine)
-                    MeasThread.Name = "Measurement Engine"
-                    MeasThread.Priority = ThreadPriority.BelowNormal
-                    MeasThread.IsBackground = True
-                    MeasThread.Start()
+                    StartEngineThread()
                 End If
                 NextState = enumMeasurementState.eInit
             End SyncLock
